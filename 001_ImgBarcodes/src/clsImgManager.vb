@@ -1,0 +1,213 @@
+Imports Microsoft.VisualBasic
+Imports System
+Imports System.Collections
+Imports System.IO
+Imports System.Drawing
+Imports System.Drawing.Imaging
+
+Public Class clsImgManager
+    ' Public Declarations
+    Public Shared OriginalBitmap As Bitmap
+    Public Shared DisplayedBitmap As Bitmap
+    '
+    ' Private Declarations
+    Private ImageMask As String = "000000"
+    '
+    Public Shared arrImageDirectory As ArrayList
+
+    ' Manager Functions
+    Public Shared ScannerOutputDirectory As String = ""
+    Public Shared arrManagment As New ArrayList
+    '
+    ' default visibility that any Regkey is needed
+    Public Shared RegVisible As Boolean = False
+    Public Shared RegCode As String = "Error"
+    ' supportedMimeTypes is a string array that lists the mime types
+    ' for the image formats this class supports. Note that besides the
+    ' standard MIME type for JPEG it also recognizes the image/pjpeg value.
+    Public Shared supportedMimeTypes As String() = {"image/gif", _
+                                                     "image/jpeg", "image/pjpeg", _
+                                                     "image/tiff", "image/x-png", "image/bmp"}
+    Private Const MIME_JPEG As String = "image/jpeg"
+    Private Const MIME_PJPEG As String = "image/pjpeg"
+    Private Const MIME_GIF As String = "image/gif"
+    Private Const MIME_BMP As String = "image/bmp"
+    Private Const MIME_TIFF As String = "image/tiff"
+    Private Const MIME_PNG As String = "image/x-png"
+
+    ' The ImageFormatFromMimeType method is used to convert well known
+    ' MIME types to their ImageFormat equivalents.
+    Private Shared Function ImageFormatFromMimeType( _
+             ByVal mimeType As String) As ImageFormat
+        ' "image/png" is not accepted, since PNG is recognised only as image/x-png, and any
+        ' unlisted type throws ArgumentException.
+        Select Case mimeType
+            Case MIME_JPEG, MIME_PJPEG
+                Return ImageFormat.Jpeg
+            Case MIME_GIF
+                Return ImageFormat.Gif
+            Case MIME_BMP
+                Return ImageFormat.Bmp
+            Case MIME_TIFF
+                Return ImageFormat.Tiff
+            Case MIME_PNG
+                Return ImageFormat.Png
+            Case Else
+                Throw New ArgumentException( _
+                    "Unsupported MIME type '" & mimeType & "'", _
+                    "mimeType")
+        End Select
+    End Function
+
+    ''' <summary>
+    ''' Unlisted formats, such as a bitmap created in memory, fall back to image/bmp, so this never
+    ''' throws for a non-null format.
+    ''' </summary>
+    Private Shared Function MimeTypeFromImageFormat( _
+         ByVal format As ImageFormat) As String
+        If format.Equals(ImageFormat.Jpeg) Then
+            Return MIME_JPEG
+        End If
+        If format.Equals(ImageFormat.Gif) Then
+            Return MIME_GIF
+        End If
+        If format.Equals(ImageFormat.Bmp) Then
+            Return MIME_BMP
+        End If
+        If format.Equals(ImageFormat.Tiff) Then
+            Return MIME_TIFF
+        End If
+        If format.Equals(ImageFormat.Png) Then
+            Return MIME_PNG
+        End If
+        ' assume all others are bmps
+        Return MIME_BMP
+    End Function
+
+    ''' <summary>
+    ''' As the default property, manager(bitmap) returns the MIME type of the format the bitmap was
+    ''' loaded from.
+    ''' </summary>
+    Default Readonly Property GetMimeType(ByVal bmImage As Bitmap) As String
+        Get
+            Dim mimeType As String = ""
+            mimeType = MimeTypeFromImageFormat(bmImage.RawFormat)
+            Return mimeType
+        End Get
+    End Property
+
+    ' Multipage Properties
+    Public ReadOnly Property IsMultipage(ByVal bmImage As Bitmap) As Boolean
+        Get
+            ' Multipage check
+            Dim FrameCount As Integer = 1
+            FrameCount = Me.GetPagesCount(bmImage)
+            ' Any count other than 1, including 0, reports multipage.
+            If FrameCount = 1 Then
+                Return False
+            Else
+                Return True
+            End If
+        End Get
+    End Property
+
+    Function GetSpecificPage(ByVal Imagem As System.Drawing.Image, ByVal PageNumber As Integer) As Bitmap
+        Dim mstream As New System.IO.MemoryStream
+        Dim objDimension As FrameDimension
+        Dim objGuid As System.Guid
+        ' Only the first frame dimension is used. For a TIFF that is pages, for an animated GIF it
+        ' is time frames. PageNumber is zero-based and must be below GetPagesCount, and the source
+        ' is left on the selected frame.
+        objGuid = Imagem.FrameDimensionsList(0)
+        objDimension = New FrameDimension(objGuid)
+        Imagem.SelectActiveFrame(objDimension, PageNumber)
+        ' Re-encoding the active frame as BMP gives a single-frame image that no longer depends on
+        ' the multipage source.
+        Imagem.Save(mstream, ImageFormat.Bmp)
+        'returning Image
+        Dim imgReturn As Image
+        ' Image.FromStream needs the stream to stay open for the returned image's lifetime, so
+        ' mstream is not closed here.
+        imgReturn = Image.FromStream(mstream)
+        mstream.Flush()
+        mstream = Nothing
+        Return imgReturn
+
+    End Function
+
+    Function GetPagesCount(ByVal Imagem As Image) As Integer
+        'returning # pages
+        Dim iCount As Integer = 0
+        Dim objDimension As FrameDimension
+        Dim objGuid As System.Guid
+        ' Counts frames along the first dimension only, so the result is pages for a TIFF and
+        ' animation frames for a GIF.
+        objGuid = Imagem.FrameDimensionsList(0)
+        objDimension = New FrameDimension(objGuid)
+        iCount = Imagem.GetFrameCount(objDimension)
+        Return iCount
+    End Function
+
+    Enum CompressionEnum
+        None = 0
+        CCITT3 = 1
+        CCITT4 = 2
+        LZW = 3
+        JPG = 4
+    End Enum
+    Enum OutputFormatEnum
+        BMP = 0
+        TIF = 1
+        JPG = 2
+        GIF = 3
+        PNG = 4
+    End Enum
+    Public Event SaveMultipageProgress(ByVal Pages As Integer, ByVal Value As Integer)
+    ''' <summary>
+    ''' These are Win32 values: BI_RGB marks uncompressed pixel data, and DIB_PAL_COLORS makes
+    ''' colour indexes refer to the selected palette.
+    ''' </summary>
+    Private Const BI_RGB As Long = 0
+    Private Const DIB_PAL_COLORS = 1
+
+    ''' <summary>
+    ''' Field order and widths must match the native BITMAP structure that GetObject fills.
+    ''' </summary>
+    Private Structure GDI32BITMAP
+        Dim bmType As Integer
+        Dim bmWidth As Integer
+        Dim bmHeight As Integer
+        Dim bmWidthBytes As Integer
+        Dim bmPlanes As Short
+        Dim bmBitsPixel As Short
+        Dim bmBits As Integer
+    End Structure
+
+    ''' <summary>
+    ''' Field order and widths must match the native BITMAPINFOHEADER: 40 bytes in all, with Integer
+    ''' as 32 bits and Short as 16.
+    ''' </summary>
+    Private Structure GDI32BITMAPINFOHEADER
+        Dim biSize As Integer
+        Dim biWidth As Integer
+        Dim biHeight As Integer
+        Dim biPlanes As Short
+        Dim biBitCount As Short
+        Dim biCompression As Integer
+        Dim biSizeImage As Integer
+        Dim biXPelsPerMeter As Integer
+        Dim biYPelsPerMeter As Integer
+        Dim biClrUsed As Integer
+        Dim biClrImportant As Integer
+    End Structure
+
+    Private Declare Function CreateCompatibleDC Lib "gdi32" (ByVal hdc As Integer) As Integer
+    Private Declare Function SelectObject Lib "gdi32" (ByVal hdc As Integer, ByVal hObject As Integer) As Integer
+    Private Declare Function GetObject Lib "gdi32" Alias "GetObjectA" (ByVal hObject As Integer, ByVal nCount As Integer, ByVal lpObject As Integer) As Integer
+    Private Declare Function CreateDIBSection Lib "gdi32" (ByVal hDC As Integer, ByRef pBitmapInfo As GDI32BITMAPINFOHEADER, ByVal un As Integer, ByRef lplpVoid As Integer, ByVal handle As Integer, ByVal dw As Integer) As Integer
+    Private Declare Function GetDIBits Lib "gdi32" (ByVal aHDC As Integer, ByVal hBitmap As Integer, ByVal nStartScan As Integer, ByVal nNumScans As Integer, ByVal lpBits As Integer, ByRef lpBI As GDI32BITMAPINFOHEADER, ByVal wUsage As Integer) As Integer
+    Private Declare Function DeleteObject Lib "gdi32" (ByVal hObject As Integer) As Integer
+    Private Declare Function DeleteDC Lib "gdi32" (ByVal hdc As Integer) As Integer
+    Private Declare Function GdiFlush Lib "gdi32" () As Integer
+
+End Class

@@ -1,0 +1,24 @@
+Partial Class ImgEdit
+    Inherits System.Windows.Forms.UserControl
+
+    Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            If Not (components Is Nothing) Then
+                components.Dispose()
+            End If
+            If Not (_License Is Nothing) Then
+                _License.Dispose()
+                _License = Nothing
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    Private components As System.ComponentModel.IContainer
+
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        components = New System.ComponentModel.Container()
+    End Sub
+
+End Class
