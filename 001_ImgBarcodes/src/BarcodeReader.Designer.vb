@@ -7,7 +7,7 @@ Imports System.Drawing.Drawing2D
 Imports System.Windows.Forms
 Imports Manager
 
-<ComponentModel.LicenseProvider(GetType(BarcodeReader.ImgBarcodesLicense))> _
+<System.ComponentModel.LicenseProvider(GetType(BarcodeReader.ImgBarcodesLicense))> _
 Public Class BarcodeReader
     Inherits System.ComponentModel.Component
 
@@ -143,7 +143,7 @@ Public Class BarcodeReader
         BitmapImage = DirectCast(img.Clone(), Bitmap)
         Dim ConvertBitmap As Bitmap
         If img.PixelFormat <> PixelFormat.Format1bppIndexed Then
-            ConvertBitmap = Me.Transform_1bpp(BitmapImage)
+            ConvertBitmap = clsImgManager.Transform_1bpp(BitmapImage)
             BitmapImage = DirectCast(ConvertBitmap.Clone(), Bitmap)
             ConvertBitmap.Dispose()
             ConvertBitmap = Nothing
@@ -259,7 +259,7 @@ Public Class BarcodeReader
         BitmapImage = DirectCast(objImage.Clone(), Bitmap)
         Dim ConvertBitmap As Bitmap
         If objImage.PixelFormat <> PixelFormat.Format1bppIndexed Then
-            ConvertBitmap = Me.Transform_1bpp(objImage)
+            ConvertBitmap = clsImgManager.Transform_1bpp(objImage)
             BitmapImage = DirectCast(ConvertBitmap.Clone(), Bitmap)
             ConvertBitmap.Dispose()
             ConvertBitmap = Nothing
@@ -365,7 +365,7 @@ Public Class BarcodeReader
         BitmapImage = DirectCast(objImage.Clone(), Bitmap)
         Dim ConvertBitmap As Bitmap
         If objImage.PixelFormat <> PixelFormat.Format1bppIndexed Then
-            ConvertBitmap = Me.Transform_1bpp(objImage)
+            ConvertBitmap = clsImgManager.Transform_1bpp(objImage)
             BitmapImage = DirectCast(ConvertBitmap.Clone(), Bitmap)
             ConvertBitmap.Dispose()
             ConvertBitmap = Nothing
@@ -569,61 +569,6 @@ Public Class BarcodeReader
 
 #End Region
 
-
-    Protected Sub SetIndexedPixel(ByVal x As Integer, ByVal y As Integer, ByVal bmd As BitmapData, ByVal pixel As Boolean)
-        Dim index As Integer = y * bmd.Stride + (x >> 3)
-        Dim p As Byte = System.Runtime.InteropServices.Marshal.ReadByte(bmd.Scan0, index)
-        Dim mask As Byte = CByte(&H80 >> (x And &H7))
-        If pixel Then
-            p = CByte(p Or mask)
-        Else
-            p = CByte(p And (mask Xor 255))
-        End If
-
-        System.Runtime.InteropServices.Marshal.WriteByte(bmd.Scan0, index, p)
-    End Sub
-
-    ' 24bpp RGB or 32bpp ARGB Bitmap -> 1bpp Bitmap by brightness threshold
-    Private Function Transform_1bpp(ByVal img As Bitmap) As Bitmap
-
-        Dim bm_dest As Bitmap
-        If img.PixelFormat <> PixelFormat.Format32bppPArgb Then
-            Dim b As New Bitmap(img.Width, img.Height, PixelFormat.Format32bppPArgb)
-            Dim graphicsObject As Graphics = Graphics.FromImage(b)
-
-            graphicsObject.DrawImage(img, New Rectangle(0, 0, img.Width, img.Height), 0, 0, _
-                                     img.Width, img.Height, GraphicsUnit.Pixel)
-            img.Dispose()
-            graphicsObject.Dispose()
-            img = b
-        End If
-
-        Dim bmSrc As BitmapData = img.LockBits(New Rectangle(0, 0, img.Width, img.Height), ImageLockMode.ReadOnly, img.PixelFormat)
-        bm_dest = New Bitmap(img.Width, img.Height, PixelFormat.Format1bppIndexed)
-        Dim bmd_dest As BitmapData = bm_dest.LockBits(New Rectangle(0, 0, bm_dest.Width, bm_dest.Height), ImageLockMode.ReadWrite, PixelFormat.Format1bppIndexed)
-
-        Dim x As Integer
-        For y As Integer = 0 To img.Height - 1 Step 1
-            For x = 0 To img.Width - 1 Step 1
-                Dim i As Integer = y * bmSrc.Stride + x * 4
-                Dim iOriginal As Color = Color.FromArgb(System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i + 2), _
-                                                        System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i + 1), _
-                                                        System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i))
-                If iOriginal.GetBrightness() > 0.5F Then SetIndexedPixel(x, y, bmd_dest, True)
-            Next
-        Next
-        bm_dest.UnlockBits(bmd_dest)
-        img.UnlockBits(bmSrc)
-
-        'TIFF creation
-        Dim ms As New System.IO.MemoryStream
-        bm_dest.Save(ms, ImageFormat.Tiff)
-        Dim bm As Bitmap = CType(Image.FromStream(ms), Bitmap)
-        ms.Flush()
-        ms = Nothing
-
-        Return bm
-    End Function
 
 #Region " Licensing "
 

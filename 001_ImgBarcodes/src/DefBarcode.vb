@@ -90,9 +90,8 @@ Partial Friend Class DefBarcode
             hash.Add(entry.Encoding, entry)
         Next
 
-        ' This start pattern equals the "-" entry. The start is matched by string compare and then
-        ' skipped, so a "-" inside the data still decodes.
-        StartSymbolA = New BarcodeSymbols(-1, "S", "", "NNWNNN")
+        ' The start is matched by string compare and then skipped.
+        StartSymbolA = New BarcodeSymbols(-1, "S", "", "NNWWNN")
         StartSymbolB = New BarcodeSymbols(-1, "S", "", "")
         StartSymbolC = New BarcodeSymbols(-1, "S", "", "")
         StartSymbolD = New BarcodeSymbols(-1, "S", "", "")
@@ -459,7 +458,7 @@ Partial Friend Class DefBarcode
         symbolList(12) = New BarcodeSymbols(12, ":", "", "WNNNWNW")
         symbolList(13) = New BarcodeSymbols(13, "/", "", "WNWNNNW")
         symbolList(14) = New BarcodeSymbols(14, ".", "", "WNWNWNN")
-        symbolList(15) = New BarcodeSymbols(15, "+", "", "NNWWWWW")
+        symbolList(15) = New BarcodeSymbols(15, "+", "", "NNWNWNW")
 
         Dim entry As BarcodeSymbols
         Dim idx As Integer
@@ -471,13 +470,13 @@ Partial Friend Class DefBarcode
         ' Codabar starts and stops share the same four patterns. The stops are not added to the
         ' hash, so the data loop ends when it reaches one.
         StartSymbolA = New BarcodeSymbols(-1, "A", "", "NNWWNWN")
-        StartSymbolB = New BarcodeSymbols(-1, "B", "", "NNNWNWW")
-        StartSymbolC = New BarcodeSymbols(-1, "C", "", "NWNWNNW")
+        StartSymbolB = New BarcodeSymbols(-1, "B", "", "NWNWNNW")
+        StartSymbolC = New BarcodeSymbols(-1, "C", "", "NNNWNWW")
         StartSymbolD = New BarcodeSymbols(-1, "D", "", "NNNWWWN")
         CenterSymbol = New BarcodeSymbols(-1, "Center", "", "N")
         StopSymbolA = New BarcodeSymbols(-1, "A", "", "NNWWNWN")
-        StopSymbolB = New BarcodeSymbols(-1, "B", "", "NNNWNWW")
-        StopSymbolC = New BarcodeSymbols(-1, "C", "", "NWNWNNW")
+        StopSymbolB = New BarcodeSymbols(-1, "B", "", "NWNWNNW")
+        StopSymbolC = New BarcodeSymbols(-1, "C", "", "NNNWNWW")
         StopSymbolD = New BarcodeSymbols(-1, "D", "", "NNNWWWN")
         SymbolLength = 7
     End Sub

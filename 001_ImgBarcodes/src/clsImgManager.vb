@@ -5,6 +5,7 @@ Imports System.IO
 Imports System.Drawing
 Imports System.Drawing.Imaging
 
+Namespace Global.Manager
 Public Class clsImgManager
     ' Public Declarations
     Public Shared OriginalBitmap As Bitmap
@@ -27,20 +28,20 @@ Public Class clsImgManager
     ' standard MIME type for JPEG it also recognizes the image/pjpeg value.
     Public Shared supportedMimeTypes As String() = {"image/gif", _
                                                      "image/jpeg", "image/pjpeg", _
-                                                     "image/tiff", "image/x-png", "image/bmp"}
+                                                     "image/tiff", "image/x-png", "image/png", "image/bmp"}
     Private Const MIME_JPEG As String = "image/jpeg"
     Private Const MIME_PJPEG As String = "image/pjpeg"
     Private Const MIME_GIF As String = "image/gif"
     Private Const MIME_BMP As String = "image/bmp"
     Private Const MIME_TIFF As String = "image/tiff"
     Private Const MIME_PNG As String = "image/x-png"
+    Private Const MIME_PNG2 As String = "image/png"
 
     ' The ImageFormatFromMimeType method is used to convert well known
     ' MIME types to their ImageFormat equivalents.
     Private Shared Function ImageFormatFromMimeType( _
              ByVal mimeType As String) As ImageFormat
-        ' "image/png" is not accepted, since PNG is recognised only as image/x-png, and any
-        ' unlisted type throws ArgumentException.
+        ' Any unlisted type throws ArgumentException.
         Select Case mimeType
             Case MIME_JPEG, MIME_PJPEG
                 Return ImageFormat.Jpeg
@@ -50,7 +51,7 @@ Public Class clsImgManager
                 Return ImageFormat.Bmp
             Case MIME_TIFF
                 Return ImageFormat.Tiff
-            Case MIME_PNG
+            Case MIME_PNG, MIME_PNG2
                 Return ImageFormat.Png
             Case Else
                 Throw New ArgumentException( _
@@ -148,12 +149,68 @@ Public Class clsImgManager
         Return iCount
     End Function
 
+    Private Shared Sub SetIndexedPixel(ByVal x As Integer, ByVal y As Integer, ByVal bmd As BitmapData, ByVal pixel As Boolean)
+        Dim index As Integer = y * bmd.Stride + (x >> 3)
+        Dim p As Byte = System.Runtime.InteropServices.Marshal.ReadByte(bmd.Scan0, index)
+        Dim mask As Byte = CByte(&H80 >> (x And &H7))
+        If pixel Then
+            p = CByte(p Or mask)
+        Else
+            p = CByte(p And (mask Xor 255))
+        End If
+
+        System.Runtime.InteropServices.Marshal.WriteByte(bmd.Scan0, index, p)
+    End Sub
+
+    ' 24bpp RGB or 32bpp ARGB Bitmap -> 1bpp Bitmap by brightness threshold
+    Public Shared Function Transform_1bpp(ByVal img As Bitmap) As Bitmap
+
+        Dim bm_dest As Bitmap
+        If img.PixelFormat <> PixelFormat.Format32bppPArgb Then
+            Dim b As New Bitmap(img.Width, img.Height, PixelFormat.Format32bppPArgb)
+            Dim graphicsObject As Graphics = Graphics.FromImage(b)
+
+            graphicsObject.DrawImage(img, New Rectangle(0, 0, img.Width, img.Height), 0, 0, _
+                                     img.Width, img.Height, GraphicsUnit.Pixel)
+            img.Dispose()
+            graphicsObject.Dispose()
+            img = b
+        End If
+
+        Dim bmSrc As BitmapData = img.LockBits(New Rectangle(0, 0, img.Width, img.Height), ImageLockMode.ReadOnly, img.PixelFormat)
+        bm_dest = New Bitmap(img.Width, img.Height, PixelFormat.Format1bppIndexed)
+        Dim bmd_dest As BitmapData = bm_dest.LockBits(New Rectangle(0, 0, bm_dest.Width, bm_dest.Height), ImageLockMode.ReadWrite, PixelFormat.Format1bppIndexed)
+
+        Dim x As Integer
+        For y As Integer = 0 To img.Height - 1 Step 1
+            For x = 0 To img.Width - 1 Step 1
+                Dim i As Integer = y * bmSrc.Stride + x * 4
+                Dim iOriginal As Color = Color.FromArgb(System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i + 2), _
+                                                        System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i + 1), _
+                                                        System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i))
+                If iOriginal.GetBrightness() > 0.5F Then SetIndexedPixel(x, y, bmd_dest, True)
+            Next
+        Next
+        bm_dest.UnlockBits(bmd_dest)
+        img.UnlockBits(bmSrc)
+
+        'BMP round trip
+        Dim ms As New System.IO.MemoryStream
+        bm_dest.Save(ms, ImageFormat.Bmp)
+        Dim bm As Bitmap = CType(Image.FromStream(ms), Bitmap)
+        ms.Flush()
+        ms = Nothing
+
+        Return bm
+    End Function
+
     Enum CompressionEnum
         None = 0
         CCITT3 = 1
         CCITT4 = 2
         LZW = 3
-        JPG = 4
+        RLE = 4
+        JPG = 5
     End Enum
     Enum OutputFormatEnum
         BMP = 0
@@ -211,3 +268,4 @@ Public Class clsImgManager
     Private Declare Function GdiFlush Lib "gdi32" () As Integer
 
 End Class
+End Namespace

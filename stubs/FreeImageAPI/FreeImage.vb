@@ -1,0 +1,2 @@
+Public Class FreeImage
+End Class
