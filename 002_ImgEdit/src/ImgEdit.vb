@@ -105,7 +105,7 @@ Public Class ImgEdit
            ControlStyles.DoubleBuffer, True)
         Me.AutoScroll = True
         ' Temporary OCR files and ocr.exe are expected in this folder.
-        appPath = Application.StartupPath & "\"
+        appPath = Application.StartupPath & IO.Path.DirectorySeparatorChar
         If DisplayedBitmap Is Nothing Then
         Else
             UpdateSize()
@@ -148,6 +148,7 @@ Public Class ImgEdit
             ' After this translation, annotations draw in coordinates relative to the image's
             ' top-left corner. The border and the image above must be drawn before it, because
             ' they use control coordinates.
+            If selectionDragging Then DrawSelectionRectangle(g, selectionRect)
             g.TranslateTransform(Px, Py)
             With drawingObjects
                 .HorizontalResolution = g.DpiX
@@ -374,6 +375,68 @@ Public Class ImgEdit
         End If
     End Sub
 
+
+    ''' <summary>
+    ''' Ends what MouseDown started. In edit mode that is a move, a rotation or the rubber band.
+    ''' Otherwise the frame is erased and the drag becomes the selection in image pixels, or, with
+    ''' an annotation type chosen, that annotation.
+    ''' </summary>
+    Private Sub ctrlImgEdit_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        If IsEditAnnotationEnabled Then
+            DraggingAnnotations = False
+            rotating = False
+            selectionDragging = False
+            Me.Invalidate()
+            Exit Sub
+        End If
+        If Not (Dragging) Then Exit Sub
+
+        Dim g As Graphics = Me.CreateGraphics
+        DrawSelectionFrame(g)
+        g.Dispose()
+        Dragging = False
+        Me.Capture = False
+        Dim LineStart As Point = start, LineEnd As Point = ends
+        NormalizePoints(start, ends)
+        Selection_Rectangle = New Rectangle(start.X, start.Y, ends.X - start.X + 1, ends.Y - start.Y + 1)
+
+        Dim p As GraphicObject = Nothing
+        With Selection_Rectangle
+            Select Case AnnotationType
+                Case Annotation_Type.None
+                    HasSelection = True
+                Case Annotation_Type.Note
+                    AddNote()
+                Case Annotation_Type.Stamp
+                    p = New TextGraphic(.X, .Y, Date.Today.ToShortDateString, Me.Font, Color.Red)
+                Case Annotation_Type.Filled_Rectangle
+                    p = New ShapeGraphic(.X, .Y, .Width, .Height, ShapeGraphic.ShapeType.Rectangle, Color.Black, True)
+                Case Annotation_Type.Hollow_Rectangle
+                    p = New ShapeGraphic(.X, .Y, .Width, .Height, ShapeGraphic.ShapeType.Rectangle, Color.Black, False)
+                Case Annotation_Type.Zone
+                    p = New ShapeGraphic(.X, .Y, .Width, .Height, ShapeGraphic.ShapeType.Rectangle, Color.FromArgb(80, Color.Yellow), True)
+                Case Annotation_Type.Elipse
+                    p = New ShapeGraphic(.X, .Y, .Width, .Height, ShapeGraphic.ShapeType.Ellipse, Color.Black, False)
+                Case Annotation_Type.Line
+                    p = New ShapeGraphic(LineStart.X, LineStart.Y, LineEnd.X - LineStart.X, LineEnd.Y - LineStart.Y, ShapeGraphic.ShapeType.Line, Color.Black, False)
+                Case Annotation_Type.Image
+                    Dim dlg As New OpenFileDialog
+                    If dlg.ShowDialog = DialogResult.OK Then p = New ImageGraphic(.X, .Y, .Width, .Height, New Bitmap(dlg.FileName))
+            End Select
+        End With
+        If Not p Is Nothing Then drawingObjects.Add(p)
+        Me.Invalidate()
+    End Sub
+
+    ''' <summary>
+    ''' The pointer in image pixels, from Px, Py and Zoom of the last paint and kept inside the
+    ''' image, and the same point in screen coordinates for DrawReversibleFrame.
+    ''' </summary>
+    Private Sub GetImageAndScreenPoints(ByVal pt As Point, ByRef imagePoint As Point, ByRef screenPoint As Point)
+        imagePoint.X = Math.Max(0, Math.Min(DisplayedBitmap.Width - 1, CInt(Math.Floor((pt.X - Px) / Zoom))))
+        imagePoint.Y = Math.Max(0, Math.Min(DisplayedBitmap.Height - 1, CInt(Math.Floor((pt.Y - Py) / Zoom))))
+        screenPoint = Me.PointToScreen(New Point(Px + CInt(imagePoint.X * Zoom), Py + CInt(imagePoint.Y * Zoom)))
+    End Sub
 
 #End Region
 
@@ -2438,8 +2501,7 @@ Public Class ImgEdit
                 Dim doc As New PdfSharp.Pdf.PdfDocument
 
                 If arrManagment(i) Is Nothing Then
-                    bmp.SelectActiveFrame(FrameDimension.Page, i)
-                    pg = CType(bmp.Clone, Bitmap)
+                    pg = Manager.GetSpecificPage(bmp, i)
                 Else
                     pg = CType(arrManagment(i).clone, Bitmap)
                 End If
@@ -2459,7 +2521,7 @@ Public Class ImgEdit
 
                 gfx = PdfSharp.Drawing.XGraphics.FromPdfPage(p)
 
-                gfx.DrawImage(PdfSharp.Drawing.XImage.FromGdiPlusImage(pg), 0, 0)
+                gfx.DrawImage(XImageFromBitmap(pg), 0, 0)
                 ' Clears the cached edit for this page once it is exported. After that the page is
                 ' read from the source bitmap again.
                 arrManagment(i) = Nothing
@@ -2486,8 +2548,7 @@ Public Class ImgEdit
             For i = 0 To ipages - 1
 
                 If arrManagment(i) Is Nothing Then
-                    bmp.SelectActiveFrame(FrameDimension.Page, i)
-                    pg = CType(bmp.Clone, Bitmap)
+                    pg = Manager.GetSpecificPage(bmp, i)
                 Else
                     pg = CType(arrManagment(i).clone, Bitmap)
                 End If
@@ -2514,7 +2575,7 @@ Public Class ImgEdit
 
                     gfx = PdfSharp.Drawing.XGraphics.FromPdfPage(p)
 
-                    gfx.DrawImage(PdfSharp.Drawing.XImage.FromGdiPlusImage(pg), 0, 0)
+                    gfx.DrawImage(XImageFromBitmap(pg), 0, 0)
 
                     doc.Save(Output)
                     doc.Dispose()
@@ -2537,7 +2598,7 @@ Public Class ImgEdit
 
                     gfx = PdfSharp.Drawing.XGraphics.FromPdfPage(p)
 
-                    gfx.DrawImage(PdfSharp.Drawing.XImage.FromGdiPlusImage(pg), 0, 0)
+                    gfx.DrawImage(XImageFromBitmap(pg), 0, 0)
 
                     DocOriginal.Save(Output)
                     DocOriginal.Dispose()
@@ -2550,6 +2611,15 @@ Public Class ImgEdit
             GC.Collect()
         End If
 
+    End Function
+
+    ''' <summary>
+    ''' PDFsharp takes the page as a PNG stream.
+    ''' </summary>
+    Private Function XImageFromBitmap(ByVal pg As Bitmap) As PdfSharp.Drawing.XImage
+        Dim ms As New MemoryStream
+        pg.Save(ms, Imaging.ImageFormat.Png)
+        Return PdfSharp.Drawing.XImage.FromStream(ms)
     End Function
 #End Region
 

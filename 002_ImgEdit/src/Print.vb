@@ -65,13 +65,10 @@ Friend Class Print
 	Private Sub Insert(ByVal e As PrintPageEventArgs)
 		Try
 			If NPages > 0 Then
-				' Selecting the frame before cloning makes the clone hold page PageCount of a
-				' multi-page original.
-				OriginalBitmap.SelectActiveFrame(FrameDimension.Page, PageCount)
-				' An empty slot means that page was never edited, so the original frame is
+				' An empty slot means that page was never edited, so the original page is
 				' printed.
 				If arrManagment(PageCount) Is Nothing Then
-					Img = CType(OriginalBitmap.Clone, System.Drawing.Image)
+					Img = Manager.GetSpecificPage(OriginalBitmap, PageCount)
 				Else
 					Img = arrManagment(PageCount).clone
 				End If

@@ -1,2 +1,0 @@
-Public Class FreeImage
-End Class
