@@ -108,7 +108,7 @@ Partial Friend Class DefBarcode
     End Sub
 
     Private Sub CreateCode39SymbolTable()
-        Dim symbolList(42) As BarcodeSymbols
+        Dim symbolList(43) As BarcodeSymbols
         symbolList(0) = New BarcodeSymbols(0, "0", "", "NNNWWNWNNN")
         symbolList(1) = New BarcodeSymbols(1, "1", "", "WNNWNNNNWN")
         symbolList(2) = New BarcodeSymbols(2, "2", "", "NNWWNNNNWN")
@@ -154,10 +154,12 @@ Partial Friend Class DefBarcode
         ' "*" stays in the hash with value -1, so a start/stop character met inside the data
         ' appends "*".
         symbolList(42) = New BarcodeSymbols(-1, "*", "", "NWNNWNWNNN")
+        ' Space, the one Code 39 data character the list lacked.
+        symbolList(43) = New BarcodeSymbols(43, " ", "", "NWWNNNWNNN")
 
         Dim entry As BarcodeSymbols
         Dim idx As Integer
-        For idx = 0 To 42
+        For idx = 0 To 43
             entry = New BarcodeSymbols(symbolList(idx).Value, symbolList(idx).Text, "", symbolList(idx).Encoding)
             hash.Add(entry.Encoding, entry)
         Next
