@@ -220,6 +220,126 @@ Public Class clsImgManager
         PNG = 4
     End Enum
     Public Event SaveMultipageProgress(ByVal Pages As Integer, ByVal Value As Integer)
+
+    ''' <summary>
+    ''' Called right after the bitmap's Dispose. Under libgdiplus Dispose has freed all that the
+    ''' bitmap held, and no GDI handles were made for it, so nothing is left to free.
+    ''' </summary>
+    Public Shared Sub DestroyHandles(ByVal bmImage As Bitmap)
+    End Sub
+
+    ''' <summary>
+    ''' The first name ImageMask gives, counting from 1, that no file in Folder bears (without its
+    ''' extension); "" if Folder does not exist.
+    ''' </summary>
+    Public Function GetImageNumber(ByVal Folder As String) As String
+        If Not Directory.Exists(Folder) Then Return ""
+        Dim Names As New ArrayList
+        For Each sFile As String In Directory.GetFiles(Folder)
+            Names.Add(Path.GetFileNameWithoutExtension(sFile))
+        Next
+        Dim Number As Integer = 1
+        Do While Names.Contains(Format(Number, ImageMask))
+            Number += 1
+        Loop
+        Return Format(Number, ImageMask)
+    End Function
+
+    ''' <summary>
+    ''' Saves bmImage as BMP, JPG (at JPGQuality), GIF or PNG through System.Drawing, and as TIF
+    ''' through FreeImage, since libgdiplus writes neither 1bpp nor multi-page TIFF. A multipage
+    ''' bitmap is saved as TIF with all its pages: the edited copy from arrManagment where there
+    ''' is one, otherwise the page itself, with SaveMultipageProgress for each page. CCITT3 and
+    ''' CCITT4 pages are made 1bpp first.
+    ''' </summary>
+    Public Sub SaveImageFile(ByVal FileName As String, ByVal bmImage As Bitmap, ByVal ImgFormat As OutputFormatEnum, ByVal Compression As CompressionEnum, ByVal JPGQuality As Integer)
+        Dim Multipage As Boolean = Me.IsMultipage(bmImage)
+
+        If ImgFormat = OutputFormatEnum.TIF Or Multipage Then
+            Dim Flags As FreeImageAPI.FREE_IMAGE_SAVE_FLAGS
+            Select Case Compression
+                Case CompressionEnum.CCITT3
+                    Flags = FreeImageAPI.FREE_IMAGE_SAVE_FLAGS.TIFF_CCITTFAX3
+                Case CompressionEnum.CCITT4
+                    Flags = FreeImageAPI.FREE_IMAGE_SAVE_FLAGS.TIFF_CCITTFAX4
+                Case CompressionEnum.LZW
+                    Flags = FreeImageAPI.FREE_IMAGE_SAVE_FLAGS.TIFF_LZW
+                Case CompressionEnum.RLE
+                    Flags = FreeImageAPI.FREE_IMAGE_SAVE_FLAGS.TIFF_PACKBITS
+                Case CompressionEnum.JPG
+                    Flags = FreeImageAPI.FREE_IMAGE_SAVE_FLAGS.TIFF_JPEG
+                Case Else
+                    Flags = FreeImageAPI.FREE_IMAGE_SAVE_FLAGS.TIFF_NONE
+            End Select
+
+            Dim Pages As Integer = 1
+            If Multipage Then Pages = Me.GetPagesCount(bmImage)
+            Dim Target As UInteger = FreeImageAPI.FreeImage.OpenMultiBitmap(FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF, FileName, True, False, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+            For i As Integer = 0 To Pages - 1
+                Dim pg As Bitmap = bmImage
+                If Multipage Then
+                    If arrManagment(i) Is Nothing Then
+                        pg = Me.GetSpecificPage(bmImage, i)
+                    Else
+                        pg = CType(arrManagment(i), Bitmap)
+                    End If
+                End If
+
+                ' FreeImage takes the rows as 32 bits, 24 for JPEG (which has no alpha), or 1 bit
+                ' for CCITT, whose palette from Transform_1bpp is black then white.
+                Dim Bpp As Integer = 32
+                Dim PxFormat As PixelFormat = PixelFormat.Format32bppArgb
+                Dim Src As Bitmap = pg
+                If Compression = CompressionEnum.CCITT3 Or Compression = CompressionEnum.CCITT4 Then
+                    ' Transform_1bpp disposes what it is given, so it gets a copy.
+                    Src = Transform_1bpp(CType(pg.Clone, Bitmap))
+                    Bpp = 1
+                    PxFormat = PixelFormat.Format1bppIndexed
+                ElseIf Compression = CompressionEnum.JPG Then
+                    Bpp = 24
+                    PxFormat = PixelFormat.Format24bppRgb
+                End If
+
+                Dim bmd As BitmapData = Src.LockBits(New Rectangle(0, 0, Src.Width, Src.Height), ImageLockMode.ReadOnly, PxFormat)
+                Dim dib As UInteger = FreeImageAPI.FreeImage.ConvertFromRawBits(bmd.Scan0, Src.Width, Src.Height, bmd.Stride, Bpp, &HFF0000, &HFF00, &HFF, True)
+                Src.UnlockBits(bmd)
+                ' A new 1-bit FreeImage bitmap has an all-black palette; entry 1 is made white.
+                If Bpp = 1 Then System.Runtime.InteropServices.Marshal.WriteInt32(FreeImageAPI.FreeImage.GetPalette(dib), 4, &HFFFFFF)
+                ' Resolution in dots per metre, as the page had it.
+                FreeImageAPI.FreeImage.SetDotsPerMeterX(dib, pg.HorizontalResolution / 0.0254)
+                FreeImageAPI.FreeImage.SetDotsPerMeterY(dib, pg.VerticalResolution / 0.0254)
+                FreeImageAPI.FreeImage.AppendPage(Target, dib)
+                FreeImageAPI.FreeImage.Unload(dib)
+
+                If Not (Src Is pg) Then Src.Dispose()
+                If Multipage Then
+                    If arrManagment(i) Is Nothing Then pg.Dispose()
+                    RaiseEvent SaveMultipageProgress(Pages - 1, i)
+                End If
+            Next
+            ' The file is written as it closes.
+            FreeImageAPI.FreeImage.CloseMultiBitmap(Target, Flags)
+            Exit Sub
+        End If
+
+        Select Case ImgFormat
+            Case OutputFormatEnum.BMP
+                bmImage.Save(FileName, ImageFormat.Bmp)
+            Case OutputFormatEnum.JPG
+                Dim Codec As ImageCodecInfo = Nothing
+                For Each Info As ImageCodecInfo In ImageCodecInfo.GetImageEncoders()
+                    If Info.MimeType = MIME_JPEG Then Codec = Info
+                Next
+                Dim Params As New EncoderParameters(1)
+                Params.Param(0) = New EncoderParameter(Encoder.Quality, CLng(JPGQuality))
+                bmImage.Save(FileName, Codec, Params)
+            Case OutputFormatEnum.GIF
+                bmImage.Save(FileName, ImageFormat.Gif)
+            Case OutputFormatEnum.PNG
+                bmImage.Save(FileName, ImageFormat.Png)
+        End Select
+    End Sub
+
     ''' <summary>
     ''' These are Win32 values: BI_RGB marks uncompressed pixel data, and DIB_PAL_COLORS makes
     ''' colour indexes refer to the selected palette.
