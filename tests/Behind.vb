@@ -15,4 +15,21 @@ Module Behind
         r.BarcodeType = BarcodeReader.Barcode_Type.Auto
         Return r
     End Function
+
+    ''' <summary>
+    ''' An ImgEdit behind its licence check, hosted on a shown 400 x 300 form; dispose the form with
+    ''' FindForm().Dispose().
+    ''' </summary>
+    Function Editor() As ImgEdit.ImgEdit
+        Dim c As ImgEdit.ImgEdit = CType(FormatterServices.GetUninitializedObject(GetType(ImgEdit.ImgEdit)), ImgEdit.ImgEdit)
+        GetType(UserControl).GetConstructor(Type.EmptyTypes).Invoke(c, Nothing)
+        GetType(ImgEdit.ImgEdit).GetMethod("InitializeComponent", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, Nothing)
+        Dim f As New Form
+        f.ClientSize = New Size(400, 300)
+        c.Dock = DockStyle.Fill
+        f.Controls.Add(c)
+        f.Show()
+        Application.DoEvents()
+        Return c
+    End Function
 End Module
