@@ -32,4 +32,13 @@ Module Behind
         Application.DoEvents()
         Return c
     End Function
+
+    ''' <summary>
+    ''' Raises a mouse event on the control as a user's pointer would: kind is "Down", "Move" or
+    ''' "Up", at control coordinates (x, y).
+    ''' </summary>
+    Sub Mouse(ByVal c As Control, ByVal kind As String, ByVal button As MouseButtons, ByVal x As Integer, ByVal y As Integer)
+        GetType(Control).GetMethod("OnMouse" & kind, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {New MouseEventArgs(button, 1, x, y, 0)})
+        Application.DoEvents()
+    End Sub
 End Module
