@@ -825,8 +825,8 @@ Public Class ImgEdit
 
 
     ''' <summary>
-    ''' ClientRectangle excludes visible scroll bars, so 16 pixels are added back for each one to
-    ''' size the fit as if the bars were gone. Best fit keeps a 10-pixel allowance: an 800 x 600
+    ''' The fit is sized on the control's whole area, as if the scroll bars were gone (under Mono
+    ''' ClientRectangle does not exclude them). Best fit keeps a 10-pixel allowance: an 800 x 600
     ''' client and a 1590 x 1190 image give min(800/1600, 600/1200) = 0.5. ImgFit stores 0, 1 or 2
     ''' in enum order.
     ''' </summary>
@@ -839,9 +839,7 @@ Public Class ImgEdit
             If [Option] = ImageFit.BestFit Then
                 ImgFit = 0
                 Dim rc As Rectangle
-                rc = Me.ClientRectangle
-                If Me.VScroll Then rc.Width += 16
-                If Me.HScroll Then rc.Height += 16
+                rc = New Rectangle(0, 0, Me.Width, Me.Height)
                 Zoom = Math.Min(CType(rc.Width, Single) / CType(DisplayedBitmap.Width + 10, Single), CType(rc.Height, Single) / CType(DisplayedBitmap.Height + 10, Single))
                 If Repaint Then UpdateZoom()
 
@@ -849,9 +847,7 @@ Public Class ImgEdit
             If [Option] = ImageFit.FitToWidth Then
                 ImgFit = 1
                 Dim rc As Rectangle
-                rc = Me.ClientRectangle
-                If Me.VScroll Then rc.Width += 16
-                If Me.HScroll Then rc.Height += 16
+                rc = New Rectangle(0, 0, Me.Width, Me.Height)
                 ' Fit to width allows 50 pixels: an 800-pixel client and a 1550-pixel image give
                 ' zoom 0.5.
                 Zoom = CType(rc.Width, Single) / CType(DisplayedBitmap.Width + 50, Single)
