@@ -761,6 +761,9 @@ Public Class ImgEdit
 
         If Not Image Is Nothing Then
             OriginalBitmap = New Bitmap(Image)
+            ' As on a 96 dpi Windows screen: libgdiplus leaves the copy at 0 dpi, which the filters' and
+            ' edits' SetResolution copies refuse.
+            OriginalBitmap.SetResolution(96, 96)
             IsMultipage = Manager.IsMultipage(OriginalBitmap)
             SelectedPage = 0
 
