@@ -1465,7 +1465,7 @@ Public Class ImgEdit
         Dim m As Integer
         Dim st As Integer
         bmp2 = New Bitmap(DisplayedBitmap)
-        bmp2.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
+        If DisplayedBitmap.HorizontalResolution > 0 Then bmp2.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
 
 
         Dim bmp1 As Bitmap
@@ -1507,14 +1507,14 @@ Public Class ImgEdit
 
         Dim w, h As Integer
 
-        w = CropRight - CropLeft
-        h = CropBottom - CropTop
+        w = CropRight - CropLeft + 1
+        h = CropBottom - CropTop + 1
 
 
         Dim b As System.Drawing.Bitmap
         b = New Bitmap(w, h)
 
-        bmp2.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
+        If DisplayedBitmap.HorizontalResolution > 0 Then b.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
 
         g = System.Drawing.Graphics.FromImage(b)
         g.DrawImage(bmp2, New Rectangle(0, 0, b.Width, b.Height), CropLeft, CropTop, b.Width, b.Height, GraphicsUnit.Pixel)
@@ -1550,7 +1550,7 @@ Public Class ImgEdit
             Dim g As System.Drawing.Graphics
 
             b = New Bitmap(ends.X - start.X + 1, ends.Y - start.Y + 1)
-            b.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
+            If DisplayedBitmap.HorizontalResolution > 0 Then b.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
 
             g = Graphics.FromImage(b)
             g.DrawImage(DisplayedBitmap, New Rectangle(0, 0, b.Width, b.Height), Selection_Rectangle.X, Selection_Rectangle.Y, b.Width, b.Height, GraphicsUnit.Pixel)
@@ -1593,7 +1593,6 @@ Public Class ImgEdit
         bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
         g = System.Drawing.Graphics.FromImage(bmp2)
         g.FillRectangle(Brushes.White, Selection_Rectangle)
-        g.DrawRectangle(Pens.White, Selection_Rectangle)
         g.Dispose()
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
         bmp2.Dispose()
@@ -2371,7 +2370,9 @@ Public Class ImgEdit
         Dim bmp As Bitmap
 
         bmp = New Bitmap(bm.Width, bm.Height, Imaging.PixelFormat.Format24bppRgb)
-        bmp.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
+        ' libgdiplus gives new bitmaps (and BMP round trips) 0 dpi, which SetResolution refuses; the
+        ' copies here and in the crops and RotateImage keep the source's resolution only when it has one.
+        If bm.HorizontalResolution > 0 Then bmp.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
         Dim g As Graphics
         g = Graphics.FromImage(bmp)
         g.DrawImage(bm, 0, 0, bm.Width, bm.Height)
@@ -3387,7 +3388,7 @@ Public Class ImgEdit
     ''' </summary>
     Private Shared Function RotateImage(ByVal bmp As Bitmap, ByVal angle As Double) As Bitmap
         Dim rotatedImage As New Bitmap(bmp.Width, bmp.Height, System.Drawing.Imaging.PixelFormat.Format32bppRgb)
-        rotatedImage.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
+        If bmp.HorizontalResolution > 0 Then rotatedImage.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
         Dim g As Graphics = Graphics.FromImage(rotatedImage)
         Try
             g.FillRectangle(Brushes.White, 0, 0, bmp.Width, bmp.Height)
