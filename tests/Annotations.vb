@@ -111,6 +111,8 @@ Public Class AnnotationTests
             g.Clear(Color.Blue)
             b.Save(file, Imaging.ImageFormat.Png)
         End Using
+        ' Mono's dialog hangs when the folder it remembers is gone, so it starts afresh.
+        IO.File.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".mono", "mwf_config"))
         Dim ed = Shown()
         ed.Add_Annotation(Ann.Image)
         ' Mono's dialog: the editable combo box is the file name, then its Open button.

@@ -24,6 +24,9 @@ Module Behind
         Dim c As ImgEdit.ImgEdit = CType(FormatterServices.GetUninitializedObject(GetType(ImgEdit.ImgEdit)), ImgEdit.ImgEdit)
         GetType(UserControl).GetConstructor(Type.EmptyTypes).Invoke(c, Nothing)
         GetType(ImgEdit.ImgEdit).GetMethod("InitializeComponent", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, Nothing)
+        ' The image state is Shared: each control starts with none.
+        Manager.clsImgManager.OriginalBitmap = Nothing
+        Manager.clsImgManager.DisplayedBitmap = Nothing
         Dim f As New Form
         f.ClientSize = New Size(400, 300)
         c.Dock = DockStyle.Fill

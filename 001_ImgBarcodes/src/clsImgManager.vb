@@ -130,8 +130,13 @@ Public Class clsImgManager
         ' Image.FromStream needs the stream to stay open for the returned image's lifetime, so
         ' mstream is not closed here.
         imgReturn = Image.FromStream(mstream)
-        ' The BMP round trip loses the resolution under libgdiplus, so the source's is carried over.
-        CType(imgReturn, Bitmap).SetResolution(Imagem.HorizontalResolution, Imagem.VerticalResolution)
+        ' The BMP round trip loses the resolution under libgdiplus, so the page's own is carried
+        ' over, or 96 dpi, as on a Windows screen, where the file names none.
+        If Imagem.HorizontalResolution > 0 Then
+            CType(imgReturn, Bitmap).SetResolution(Imagem.HorizontalResolution, Imagem.VerticalResolution)
+        Else
+            CType(imgReturn, Bitmap).SetResolution(96, 96)
+        End If
         mstream.Flush()
         mstream = Nothing
         Return imgReturn

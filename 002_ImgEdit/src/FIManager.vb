@@ -33,8 +33,6 @@ Public Class FIManager
         Dim Width As Integer = FreeImageAPI.FreeImage.GetWidth(dib32)
         Dim Height As Integer = FreeImageAPI.FreeImage.GetHeight(dib32)
         Dim Bmp As New Bitmap(Width, Height, Imaging.PixelFormat.Format32bppArgb)
-        ' As on a 96 dpi Windows screen; libgdiplus would leave it at 0 dpi, which edits refuse.
-        Bmp.SetResolution(96, 96)
         Dim bmd As Imaging.BitmapData = Bmp.LockBits(New Rectangle(0, 0, Width, Height), Imaging.ImageLockMode.WriteOnly, Imaging.PixelFormat.Format32bppArgb)
         Dim Row(Width * 4 - 1) As Byte
         ' Both keep a pixel as blue, green, red, alpha bytes, but FreeImage's rows run bottom-up.

@@ -711,6 +711,9 @@ Public Class ImgEdit
         Else
             OriginalBitmap = FI.Bitmap_From_File(ImageFileName)
         End If
+        ' As on a 96 dpi Windows screen: libgdiplus reports 0 dpi for a file that names none, which
+        ' the edits' SetResolution copies refuse.
+        If OriginalBitmap.HorizontalResolution = 0 Then OriginalBitmap.SetResolution(96, 96)
 
         IsMultipage = Manager.IsMultipage(OriginalBitmap)
         SelectedPage = 0
@@ -1464,7 +1467,7 @@ Public Class ImgEdit
         Dim m As Integer
         Dim st As Integer
         bmp2 = New Bitmap(DisplayedBitmap)
-        If DisplayedBitmap.HorizontalResolution > 0 Then bmp2.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
+        bmp2.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
 
 
         Dim bmp1 As Bitmap
@@ -1513,7 +1516,7 @@ Public Class ImgEdit
         Dim b As System.Drawing.Bitmap
         b = New Bitmap(w, h)
 
-        If DisplayedBitmap.HorizontalResolution > 0 Then b.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
+        b.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
 
         g = System.Drawing.Graphics.FromImage(b)
         g.DrawImage(bmp2, New Rectangle(0, 0, b.Width, b.Height), CropLeft, CropTop, b.Width, b.Height, GraphicsUnit.Pixel)
@@ -1549,7 +1552,7 @@ Public Class ImgEdit
             Dim g As System.Drawing.Graphics
 
             b = New Bitmap(ends.X - start.X + 1, ends.Y - start.Y + 1)
-            If DisplayedBitmap.HorizontalResolution > 0 Then b.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
+            b.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
 
             g = Graphics.FromImage(b)
             g.DrawImage(DisplayedBitmap, New Rectangle(0, 0, b.Width, b.Height), Selection_Rectangle.X, Selection_Rectangle.Y, b.Width, b.Height, GraphicsUnit.Pixel)
@@ -2369,9 +2372,7 @@ Public Class ImgEdit
         Dim bmp As Bitmap
 
         bmp = New Bitmap(bm.Width, bm.Height, Imaging.PixelFormat.Format24bppRgb)
-        ' libgdiplus gives new bitmaps (and BMP round trips) 0 dpi, which SetResolution refuses; the
-        ' copies here and in the crops and RotateImage keep the source's resolution only when it has one.
-        If bm.HorizontalResolution > 0 Then bmp.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
+        bmp.SetResolution(bm.HorizontalResolution, bm.VerticalResolution)
         Dim g As Graphics
         g = Graphics.FromImage(bmp)
         g.DrawImage(bm, 0, 0, bm.Width, bm.Height)
@@ -3387,7 +3388,7 @@ Public Class ImgEdit
     ''' </summary>
     Private Shared Function RotateImage(ByVal bmp As Bitmap, ByVal angle As Double) As Bitmap
         Dim rotatedImage As New Bitmap(bmp.Width, bmp.Height, System.Drawing.Imaging.PixelFormat.Format32bppRgb)
-        If bmp.HorizontalResolution > 0 Then rotatedImage.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
+        rotatedImage.SetResolution(bmp.HorizontalResolution, bmp.VerticalResolution)
         Dim g As Graphics = Graphics.FromImage(rotatedImage)
         Try
             g.FillRectangle(Brushes.White, 0, 0, bmp.Width, bmp.Height)
