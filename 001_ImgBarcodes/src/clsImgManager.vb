@@ -130,6 +130,8 @@ Public Class clsImgManager
         ' Image.FromStream needs the stream to stay open for the returned image's lifetime, so
         ' mstream is not closed here.
         imgReturn = Image.FromStream(mstream)
+        ' The BMP round trip loses the resolution under libgdiplus, so the source's is carried over.
+        CType(imgReturn, Bitmap).SetResolution(Imagem.HorizontalResolution, Imagem.VerticalResolution)
         mstream.Flush()
         mstream = Nothing
         Return imgReturn

@@ -2547,7 +2547,9 @@ Public Class ImgEdit
             ipages = Manager.GetPagesCount(bmp)
             For i = 0 To ipages - 1
 
-                If arrManagment(i) Is Nothing Then
+                ' Only OriginalBitmap's pages have their edits in arrManagment; the displayed page
+                ' (or the demo copy) is exported as it is and leaves the page edits alone.
+                If arrManagment(i) Is Nothing Or Not bmp Is OriginalBitmap Then
                     pg = Manager.GetSpecificPage(bmp, i)
                 Else
                     pg = CType(arrManagment(i).clone, Bitmap)
@@ -2604,7 +2606,7 @@ Public Class ImgEdit
                     DocOriginal.Dispose()
                     DocOriginal = Nothing
                 End If
-                arrManagment(i) = Nothing
+                If bmp Is OriginalBitmap Then arrManagment(i) = Nothing
                 RaiseEvent SaveMultipageProgress(ipages - 1, i)
             Next
             GC.WaitForPendingFinalizers()
