@@ -130,7 +130,7 @@ Public NotInheritable Class FreeImage
     End Sub
 
     ''' <summary>
-    ''' Moves page source to index target.
+    ''' FreeImage_MovePage as Debian builds it: the page at target goes to just before the page at source.
     ''' </summary>
     Public Shared Function MovePage(ByVal bitmap As UInteger, ByVal target As Integer, ByVal source As Integer) As Boolean
         Return FreeImage_MovePage(ToNative(bitmap), target, source)
