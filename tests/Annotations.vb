@@ -26,14 +26,6 @@ Public Class AnnotationTests
         Return CType(Field(c, "m_Objects"), IList)
     End Function
 
-    ' A drag in image pixels (zoom 1): down at (x1, y1), move to (x2, y2), up there.
-    Private Shared Sub Drag(ByVal ed As ImgEdit.ImgEdit, ByVal b As MouseButtons, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer)
-        Dim px As Integer = CInt(Field(ed, "Px")), py As Integer = CInt(Field(ed, "Py"))
-        Behind.Mouse(ed, "Down", b, px + x1, py + y1)
-        Behind.Mouse(ed, "Move", b, px + x2, py + y2)
-        Behind.Mouse(ed, "Up", b, px + x2, py + y2)
-    End Sub
-
     ' Answers the next modal form from a timer ticking inside its modal loop; dispose it after.
     Private Shared Function Answer(ByVal act As Action(Of Form)) As Timer
         Dim t As New Timer With {.Interval = 100}
@@ -71,7 +63,7 @@ Public Class AnnotationTests
         Dim ed = Shown()
         Assert.Equal(Color.White.ToArgb(), Pixel(ed, 72, 42))
         ed.Add_Annotation(type)
-        Drag(ed, MouseButtons.Left, 90, 70, 55, 15)
+        Behind.Drag(ed, MouseButtons.Left, 90, 70, 55, 15)
         Dim o As Object = Assert.Single(Objects(ed))
         Assert.Equal({x, y}, {o.X, o.Y})
         If TypeOf o Is Annotations.TextGraphic Then
@@ -93,7 +85,7 @@ Public Class AnnotationTests
                          f.Controls("txtNote").Text = "hello note"
                          CType(f.Controls(button), Button).PerformClick()
                      End Sub)
-            Drag(ed, MouseButtons.Left, 20, 10, 60, 50)
+            Behind.Drag(ed, MouseButtons.Left, 20, 10, 60, 50)
         End Using
         Assert.Equal(count, Objects(ed).Count)
         If count = 1 Then
@@ -120,7 +112,7 @@ Public Class AnnotationTests
                          f.Controls.OfType(Of ComboBox).First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = file
                          f.Controls.OfType(Of Button).First(Function(c) c.Text = "Open").PerformClick()
                      End Sub)
-            Drag(ed, MouseButtons.Left, 60, 20, 90, 60)
+            Behind.Drag(ed, MouseButtons.Left, 60, 20, 90, 60)
         End Using
         Assert.IsType(Of Annotations.ImageGraphic)(Assert.Single(Objects(ed)))
         Assert.Equal(Color.Blue.ToArgb(), Pixel(ed, 75, 40))
@@ -131,24 +123,24 @@ Public Class AnnotationTests
     Sub EditModeSelectsMovesRotatesDeletes()
         Dim ed = Shown()
         ed.Add_Annotation(Ann.Filled_Rectangle)
-        Drag(ed, MouseButtons.Left, 10, 10, 50, 40)
+        Behind.Drag(ed, MouseButtons.Left, 10, 10, 50, 40)
         Dim o As Annotations.GraphicObject = Objects(ed)(0)
         ed.Edit_Annotations()
-        Drag(ed, MouseButtons.Left, 80, 70, 80, 70)
+        Behind.Drag(ed, MouseButtons.Left, 80, 70, 80, 70)
         Assert.Null(Field(ed, "m_SelectedObject"))
-        Drag(ed, MouseButtons.Left, 20, 20, 20, 20)
+        Behind.Drag(ed, MouseButtons.Left, 20, 20, 20, 20)
         Assert.Same(o, Field(ed, "m_SelectedObject"))
-        Drag(ed, MouseButtons.Left, 20, 20, 40, 30)
+        Behind.Drag(ed, MouseButtons.Left, 20, 20, 40, 30)
         Assert.Equal({30, 20}, {o.X, o.Y})
         Assert.Equal(Color.Black.ToArgb(), Pixel(ed, 70, 50))
         ' From 0 degrees (right of its origin) to 90 (below it).
-        Drag(ed, MouseButtons.Right, 60, 20, 30, 50)
+        Behind.Drag(ed, MouseButtons.Right, 60, 20, 30, 50)
         Assert.Equal(90.0F, o.Rotation)
         ' Turned about (30,20), it now covers x -1..30, y 20..61: hit and painted there only.
         Assert.Equal({Color.White.ToArgb(), Color.Black.ToArgb()}, {Pixel(ed, 60, 30), Pixel(ed, 20, 50)})
-        Drag(ed, MouseButtons.Left, 60, 30, 60, 30)
+        Behind.Drag(ed, MouseButtons.Left, 60, 30, 60, 30)
         Assert.Null(Field(ed, "m_SelectedObject"))
-        Drag(ed, MouseButtons.Left, 20, 50, 20, 50)
+        Behind.Drag(ed, MouseButtons.Left, 20, 50, 20, 50)
         Assert.Same(o, Field(ed, "m_SelectedObject"))
         GetType(Control).GetMethod("OnKeyDown", NP).Invoke(ed, {New KeyEventArgs(Keys.Delete)})
         Assert.Empty(Objects(ed))

@@ -44,4 +44,14 @@ Module Behind
         GetType(Control).GetMethod("OnMouse" & kind, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(c, New Object() {New MouseEventArgs(button, 1, x, y, 0)})
         Application.DoEvents()
     End Sub
+
+    ' A drag with the button from (x1, y1) to (x2, y2), counted from the image's corner as the
+    ' last paint placed it (Px, Py).
+    Sub Drag(ByVal ed As ImgEdit.ImgEdit, ByVal button As MouseButtons, ByVal x1 As Integer, ByVal y1 As Integer, ByVal x2 As Integer, ByVal y2 As Integer)
+        Dim px As Integer = CInt(GetType(ImgEdit.ImgEdit).GetField("Px", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ed))
+        Dim py As Integer = CInt(GetType(ImgEdit.ImgEdit).GetField("Py", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(ed))
+        Mouse(ed, "Down", button, px + x1, py + y1)
+        Mouse(ed, "Move", button, px + x2, py + y2)
+        Mouse(ed, "Up", button, px + x2, py + y2)
+    End Sub
 End Module

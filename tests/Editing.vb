@@ -144,10 +144,7 @@ Public Class EditingTests
     ''' <summary>A left drag over image pixels (20,10)-(69,39): 50 x 30 with both ends.</summary>
     Private Shared Sub Drag(ByVal ed As ImgEdit.ImgEdit)
         ed.SetSelection = True
-        Dim px As Integer = (ed.ClientSize.Width - 200) \ 2, py As Integer = (ed.ClientSize.Height - 100) \ 2
-        Behind.Mouse(ed, "Down", MouseButtons.Left, px + 20, py + 10)
-        Behind.Mouse(ed, "Move", MouseButtons.Left, px + 69, py + 39)
-        Behind.Mouse(ed, "Up", MouseButtons.Left, px + 69, py + 39)
+        Behind.Drag(ed, MouseButtons.Left, 20, 10, 69, 39)
     End Sub
 
     <Fact>

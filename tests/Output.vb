@@ -122,11 +122,8 @@ Public Class OutputTests
         ed.FitTo(ImgEdit.ImgEdit.ImageFit.OriginalSize, True)
         Application.DoEvents()
         If selection Then
-            Dim px As Integer = Field(ed, "Px"), py As Integer = Field(ed, "Py")
             ed.SetSelection = True
-            Behind.Mouse(ed, "Down", MouseButtons.Left, px + 2, py + 2)
-            Behind.Mouse(ed, "Move", MouseButtons.Left, px + 180, py + 68)
-            Behind.Mouse(ed, "Up", MouseButtons.Left, px + 180, py + 68)
+            Behind.Drag(ed, MouseButtons.Left, 2, 2, 180, 68)
         End If
         Dim text As String = Nothing
         AddHandler ed.OCR_Completed, Sub(r) text = r
@@ -140,8 +137,4 @@ Public Class OutputTests
         Assert.Equal(expected, (text & "").Trim())
         Assert.Equal(folderBefore, Directory.GetFiles(Application.StartupPath))
     End Sub
-
-    Private Shared Function Field(ByVal ed As ImgEdit.ImgEdit, ByVal name As String) As Object
-        Return GetType(ImgEdit.ImgEdit).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(ed)
-    End Function
 End Class
