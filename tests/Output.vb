@@ -63,6 +63,8 @@ Public Class OutputTests
     <InlineData(False, False, 0)>
     Sub Prints(ByVal selected As Boolean, ByVal accept As Boolean, ByVal pages As Integer)
         Dim outDir As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
+        ' cups-pdf makes this folder only with its first job.
+        Directory.CreateDirectory(outDir)
         Dim before As String() = Directory.GetFiles(outDir)
         Dim ed = Behind.Editor()
         ed.FileName = Tiff()
