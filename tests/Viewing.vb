@@ -11,8 +11,10 @@ Public Class ViewingTests
         Return b
     End Function
 
-    ' Writes the pages as PNG and, for another extension, turns them into one file with ImageMagick.
-    Shared Function MakeFile(ext As String, ParamArray pages() As Bitmap) As String
+    ' Writes the pages as PNG and, for another kind, turns them into one file with ImageMagick; a kind
+    ' is an extension, with an ImageMagick format before it where that matters ("PNG8:png").
+    Shared Function MakeFile(kind As String, ParamArray pages() As Bitmap) As String
+        Dim ext As String = kind.Substring(kind.IndexOf(":") + 1)
         Directory.CreateDirectory(Dir)
         Dim names As String = ""
         For i As Integer = 0 To pages.Length - 1
@@ -21,8 +23,8 @@ Public Class ViewingTests
             names &= """" & png & """ "
         Next
         Dim file As String = Path.Combine(Dir, "view." & ext)
-        If ext = "png" Then Return Path.Combine(Dir, "p0.png")
-        Dim p As Process = Process.Start(New ProcessStartInfo("convert", names & If(ext = "tga", "-orient TopLeft ", "") & """" & file & """") With {.UseShellExecute = False})
+        If kind = "png" Then Return Path.Combine(Dir, "p0.png")
+        Dim p As Process = Process.Start(New ProcessStartInfo("convert", names & If(ext = "tga", "-orient TopLeft ", "") & """" & kind.Remove(kind.Length - ext.Length) & file & """") With {.UseShellExecute = False})
         p.WaitForExit()
         Assert.Equal(0, p.ExitCode)
         Return file
@@ -172,17 +174,20 @@ Public Class ViewingTests
     <InlineData("Flip", 120, 119, 79)>
     <InlineData("Mirror", 120, 119, 0)>
     Sub TurnsMoveTheCorner(how As String, w As Integer, x As Integer, y As Integer)
-        Dim ed = Behind.Editor()
-        ed.Display(Marked(120, 80, Color.Blue))
-        Dim modified As Integer = -1
-        AddHandler ed.ImageModified, Sub(p) modified = p
-        CallByName(ed, how, CallType.Method)
-        Dim b As Bitmap = ed.GetDisplayedImage()
-        Assert.Equal(New Size(w, 9600 \ w), b.Size)
-        Assert.Equal(Color.Red.ToArgb(), b.GetPixel(x, y).ToArgb())
-        Assert.Equal(Color.Blue.ToArgb(), b.GetPixel(0, 0).ToArgb())
-        Assert.Equal(0, modified)
-        ed.FindForm().Dispose()
+        ' A painted JPEG, 24-bit PNG, palette PNG, 32-bit PNG and 3-page TIFF.
+        For Each kind As String In {"jpg", "PNG24:png", "PNG8:png", "png", "tif"}
+            Dim ed = Loaded(If(kind = "tif", Tiff(), MakeFile(kind, Marked(120, 80, Color.Blue))))
+            ed.Refresh()
+            Dim modified As Integer = -1
+            AddHandler ed.ImageModified, Sub(p) modified = p
+            CallByName(ed, how, CallType.Method)
+            Dim b As Bitmap = ed.GetDisplayedImage()
+            Assert.Equal(New Size(w, 9600 \ w), b.Size)
+            Near(Color.Red, b.GetPixel(x, y))
+            Near(Color.Blue, b.GetPixel(0, 0))
+            Assert.Equal(0, modified)
+            ed.FindForm().Dispose()
+        Next
     End Sub
 
     ' Pages 120 x 80 blue, 60 x 40 green, 90 x 30 yellow; page 2 is turned and stays turned.

@@ -876,6 +876,8 @@ Public Class ImgEdit
 
         CloseGlass()
         If Not (DisplayedBitmap Is Nothing) Then
+            ' libgdiplus's RotateFlip goes wrong (or crashes) on a bitmap already painted: turn a fresh copy.
+            DisplayedBitmap = CType(DisplayedBitmap.Clone, Bitmap)
             If (IsMultipage = True) Then
                 DisplayedBitmap.RotateFlip(RotateFlipType.Rotate90FlipNone)
                 ' For multipage images the edited page is cloned into the page cache so the change
@@ -897,6 +899,8 @@ Public Class ImgEdit
 
         CloseGlass()
         If Not (DisplayedBitmap Is Nothing) Then
+            ' libgdiplus's RotateFlip goes wrong (or crashes) on a bitmap already painted: turn a fresh copy.
+            DisplayedBitmap = CType(DisplayedBitmap.Clone, Bitmap)
             If (IsMultipage = True) Then
                 ' A 180 rotation followed by a 90 rotation gives 270 clockwise, which is the same
                 ' as 90 counterclockwise.
@@ -923,6 +927,8 @@ Public Class ImgEdit
         CloseGlass()
 
         If Not (DisplayedBitmap Is Nothing) Then
+            ' libgdiplus's RotateFlip goes wrong (or crashes) on a bitmap already painted: turn a fresh copy.
+            DisplayedBitmap = CType(DisplayedBitmap.Clone, Bitmap)
             If (IsMultipage = True) Then
                 DisplayedBitmap.RotateFlip(RotateFlipType.Rotate180FlipNone)
                 UpdateTable(SelectedPage, DisplayedBitmap)
@@ -943,6 +949,8 @@ Public Class ImgEdit
 
         CloseGlass()
         If Not (DisplayedBitmap Is Nothing) Then
+            ' libgdiplus's RotateFlip goes wrong (or crashes) on a bitmap already painted: turn a fresh copy.
+            DisplayedBitmap = CType(DisplayedBitmap.Clone, Bitmap)
             If (IsMultipage = True) Then
                 DisplayedBitmap.RotateFlip(RotateFlipType.RotateNoneFlipX)
                 UpdateTable(SelectedPage, DisplayedBitmap)
