@@ -28,8 +28,8 @@ Public Class BarcodeTests
         Return got.ToArray()
     End Function
 
-    Shared Function Found(result As String, Optional returned As Boolean = False) As String()
-        Return {result & vbNewLine, "Finished", returned.ToString()}
+    Shared Function Found(result As String) As String()
+        Return {result & vbNewLine, "Finished", "True"}
     End Function
 
     Shared Function Reader(type As BarcodeReader.Barcode_Type, Optional direction As BarcodeReader.ScanDirection = BarcodeReader.ScanDirection.LeftToRight) As BarcodeReader
@@ -53,7 +53,7 @@ Public Class BarcodeTests
     <InlineData(BarcodeReader.Barcode_Type.Code11, 1, "123-45", "123-4552")>
     <InlineData(BarcodeReader.Barcode_Type.Code93, 25, "CODE93", "CODE93PV")>
     <InlineData(BarcodeReader.Barcode_Type.EAN8, 13, "1234567", "12345670")>
-    <InlineData(BarcodeReader.Barcode_Type.Codabar, 18, "A1234B", "A1234B")>
+    <InlineData(BarcodeReader.Barcode_Type.Codabar, 18, "A12+34B", "A12+34B")>
     <InlineData(BarcodeReader.Barcode_Type.Code128, 20, "Code128", "Code128")>
     Sub ReadsEachTypeAndAuto(type As BarcodeReader.Barcode_Type, zintType As Integer, data As String, expected As String)
         Dim img As New Bitmap(Draw(zintType, data))
@@ -80,10 +80,10 @@ Public Class BarcodeTests
         Dim both As String = Path.Combine(Dir, "both.png")
         Run("convert", Draw(ZintCode39, "FIRST") & " " & Draw(ZintCode128, "second") & " -append " & both)
         Dim r As BarcodeReader = Behind.Reader()
-        Assert.Equal({"Code39:FIRST" & vbNewLine, "Code128:second" & vbNewLine, "Finished", "False"}, Scan(r, Function() r.ReadBarcodes(New Bitmap(both))))
+        Assert.Equal({"Code39:FIRST" & vbNewLine, "Code128:second" & vbNewLine, "Finished", "True"}, Scan(r, Function() r.ReadBarcodes(New Bitmap(both))))
         Dim once As BarcodeReader = Behind.Reader()
         once.StopOnFirstResult = True
-        Assert.Equal(Found("Code39:FIRST", True), Scan(once, Function() once.ReadBarcodes(New Bitmap(both))))
+        Assert.Equal(Found("Code39:FIRST"), Scan(once, Function() once.ReadBarcodes(New Bitmap(both))))
     End Sub
 
     <Fact>

@@ -15,9 +15,10 @@ Class BarcodesResultCollection
             Count = hash.Count
         End Get
     End Property
+    ' Index is a position in the order GetEnumerator gives.
     Default Public ReadOnly Property Item(ByVal Index As Integer) As BarcodesResult
         Get
-            Item = CType(hash.Item(Index), BarcodesResult)
+            Item = CType(New ArrayList(hash.Values).Item(Index), BarcodesResult)
         End Get
     End Property
     Friend Sub Add(ByVal Text As String)

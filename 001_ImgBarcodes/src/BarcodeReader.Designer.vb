@@ -194,13 +194,14 @@ Public Class BarcodeReader
                             Else
                                 RaiseEvent Scan_Result(myType_Result.ToString, result.Text + vbNewLine)
                             End If
+                            Barcode_Str = result.Text
                             If StopOnResult = True Then
                                 RaiseEvent Scan_Finished(True)
                                 Return True
                             End If
                         Next
                     Catch ex As Exception
-                        Return False
+                        Continue For
                     End Try
                 Next
             Else
@@ -221,6 +222,7 @@ Public Class BarcodeReader
                             RaiseEvent Scan_Result(BarType.ToString, result.Text + vbNewLine)
                         End If
 
+                        Barcode_Str = result.Text
                         If StopOnResult = True Then
                             RaiseEvent Scan_Finished(True)
                             Return True
@@ -232,7 +234,7 @@ Public Class BarcodeReader
             End If
         Next
         RaiseEvent Scan_Finished(True)
-        Return False
+        Return Barcode_Str <> ""
     End Function
     Public Function ReadBarcodes(ByVal filename As String) As Boolean
         If v_Init Then
@@ -260,6 +262,7 @@ Public Class BarcodeReader
         Dim ConvertBitmap As Bitmap
         If objImage.PixelFormat <> PixelFormat.Format1bppIndexed Then
             ConvertBitmap = clsImgManager.Transform_1bpp(objImage)
+            BitmapImage.Dispose()
             BitmapImage = DirectCast(ConvertBitmap.Clone(), Bitmap)
             ConvertBitmap.Dispose()
             ConvertBitmap = Nothing
@@ -312,13 +315,14 @@ Public Class BarcodeReader
                                 RaiseEvent Scan_Result(myType_Result.ToString, result.Text + vbNewLine)
                             End If
 
+                            Barcode_Str = result.Text
                             If StopOnResult = True Then
                                 RaiseEvent Scan_Finished(True)
                                 Return True
                             End If
                         Next
                     Catch ex As Exception
-                        Return False
+                        Continue For
                     End Try
                 Next
             Else
@@ -338,6 +342,7 @@ Public Class BarcodeReader
                             RaiseEvent Scan_Result(BarType.ToString, result.Text + vbNewLine)
                         End If
 
+                        Barcode_Str = result.Text
                         If StopOnResult = True Then
                             RaiseEvent Scan_Finished(True)
                             Return True
@@ -349,7 +354,7 @@ Public Class BarcodeReader
             End If
         Next
         RaiseEvent Scan_Finished(True)
-        Return False
+        Return Barcode_Str <> ""
     End Function
 
     Public Function ReadBarcodes_FromURL(ByVal url As String) As Boolean
@@ -366,6 +371,7 @@ Public Class BarcodeReader
         Dim ConvertBitmap As Bitmap
         If objImage.PixelFormat <> PixelFormat.Format1bppIndexed Then
             ConvertBitmap = clsImgManager.Transform_1bpp(objImage)
+            BitmapImage.Dispose()
             BitmapImage = DirectCast(ConvertBitmap.Clone(), Bitmap)
             ConvertBitmap.Dispose()
             ConvertBitmap = Nothing
@@ -416,13 +422,14 @@ Public Class BarcodeReader
                                 RaiseEvent Scan_Result(myType_Result.ToString, result.Text + vbNewLine)
                             End If
 
+                            Barcode_Str = result.Text
                             If StopOnResult = True Then
                                 RaiseEvent Scan_Finished(True)
                                 Return True
                             End If
                         Next
                     Catch ex As Exception
-                        Return False
+                        Continue For
                     End Try
                 Next
             Else
@@ -443,6 +450,7 @@ Public Class BarcodeReader
                             RaiseEvent Scan_Result(BarType.ToString, result.Text + vbNewLine)
                         End If
 
+                        Barcode_Str = result.Text
                         If StopOnResult = True Then
                             RaiseEvent Scan_Finished(True)
                             Return True
@@ -454,7 +462,7 @@ Public Class BarcodeReader
             End If
         Next
         RaiseEvent Scan_Finished(True)
-        Return False
+        Return Barcode_Str <> ""
     End Function
 
 #End Region
@@ -515,10 +523,12 @@ Public Class BarcodeReader
                     New NotSupportedException(String.Format("MIME type '{0}' is not a recognized image type", mimeType)))
             Else
                 ' Good MIME type, download the image
-                img = New Bitmap(getImgResponse.GetResponseStream())
-
-                ' Close the image stream
-                getImgResponse.Close()
+                Try
+                    img = New Bitmap(getImgResponse.GetResponseStream())
+                Finally
+                    ' Close the image stream
+                    getImgResponse.Close()
+                End Try
 
                 ' Return the Bitmap
                 Return img
