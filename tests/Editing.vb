@@ -123,21 +123,25 @@ Public Class EditingTests
         ed.FindForm().Dispose()
     End Sub
 
-    <Fact>
-    Sub AutoCropCutsTheWhiteMargin()
+    ' A block inside the page, one at its top left corner, and a blank page, which stays whole.
+    <Theory>
+    <InlineData(50, 40, 80, 60)>
+    <InlineData(0, 0, 80, 60)>
+    <InlineData(0, 0, 0, 0)>
+    Sub AutoCropCutsTheWhiteMargin(ByVal x As Integer, ByVal y As Integer, ByVal w As Integer, ByVal h As Integer)
         Dim b As New Bitmap(200, 150)
         Using g As Graphics = Graphics.FromImage(b)
             g.Clear(Color.White)
-            g.FillRectangle(Brushes.DarkBlue, 50, 40, 80, 60)
+            g.FillRectangle(Brushes.DarkBlue, x, y, w, h)
         End Using
         b.Save(Path.Combine(Dir, "crop.png"), Imaging.ImageFormat.Png)
         Dim ed As ImgEdit.ImgEdit = Open(Path.Combine(Dir, "crop.png"))
         Dim dpi As Single = ed.GetDisplayedImage().HorizontalResolution
         ed.AutoCropImage()
         Dim r As Bitmap = ed.GetDisplayedImage()
-        Assert.Equal(New Size(80, 60), r.Size)
+        Assert.Equal(If(w = 0, New Size(200, 150), New Size(w, h)), r.Size)
         Assert.Equal(dpi, r.HorizontalResolution)
-        Assert.Equal(Color.DarkBlue.ToArgb(), r.GetPixel(79, 59).ToArgb())
+        Assert.Equal(If(w = 0, Color.White, Color.DarkBlue).ToArgb(), r.GetPixel(r.Width - 1, r.Height - 1).ToArgb())
         ed.FindForm().Dispose()
     End Sub
 

@@ -102,13 +102,14 @@ Public Class OutputTests
         Assert.Equal(pages, found)
     End Sub
 
-    ' OCR of a printed line, whole or with the first word selected by a left drag; ocr.exe's
-    ' files in the program folder are gone once OCR_Completed is raised.
+    ' OCR of a printed line, whole or with the first word selected by a left drag, or after a
+    ' start that failed as ocr.exe was not found; ocr.exe's files in the program folder are gone
+    ' once OCR_Completed is raised.
     <Theory>
-    <InlineData(False, "HELLO WORLD")>
-    <InlineData(True, "HELLO")>
-    Sub ReadsText(ByVal selection As Boolean, ByVal expected As String)
-        Dim folderBefore As String() = Directory.GetFiles(Application.StartupPath)
+    <InlineData(False, "HELLO WORLD", False)>
+    <InlineData(True, "HELLO", False)>
+    <InlineData(False, "HELLO WORLD", True)>
+    Sub ReadsText(ByVal selection As Boolean, ByVal expected As String, ByVal failFirst As Boolean)
         Dim ed = Behind.Editor()
         Using b As New Bitmap(380, 70), g As Graphics = Graphics.FromImage(b), f As New Font(FontFamily.GenericSansSerif, 32, GraphicsUnit.Pixel)
             g.Clear(Color.White)
@@ -129,6 +130,13 @@ Public Class OutputTests
         End If
         Dim text As String = Nothing
         AddHandler ed.OCR_Completed, Sub(r) text = r
+        If failFirst Then
+            Dim path As String = Environment.GetEnvironmentVariable("PATH")
+            Environment.SetEnvironmentVariable("PATH", "/usr/bin:/bin")
+            Assert.ThrowsAny(Of Exception)(Sub() ed.OCR_Image())
+            Environment.SetEnvironmentVariable("PATH", path)
+        End If
+        Dim folderBefore As String() = Directory.GetFiles(Application.StartupPath)
         ed.OCR_Image()
         For i As Integer = 1 To 300
             If text IsNot Nothing Then Exit For

@@ -1132,6 +1132,8 @@ Public Class ImgEdit
         Dim g As Graphics = Graphics.FromImage(bmp)
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
         g.DrawImage(tmpBitmap, New Rectangle(0, 0, tmpImgWidth, tmpImgHeight), (MouseX - 50) - Px + tempZoom, (MouseY - 50) - Py + tempZoom, CInt(tmpImgWidth / frame.Zoom), CInt(tmpImgHeight / frame.Zoom), GraphicsUnit.Pixel)
+        g.Dispose()
+        If frame.pic.Image IsNot Nothing Then frame.pic.Image.Dispose()
         frame.pic.Image = bmp
     End Sub
 
@@ -1488,9 +1490,9 @@ Public Class ImgEdit
         bmData = bmp1.LockBits(rc, System.Drawing.Imaging.ImageLockMode.[ReadOnly], bmp2.PixelFormat)
 
 
-        Dim CropTop As Integer
+        Dim CropTop As Integer = -1
         Dim CropBottom As Integer
-        Dim CropLeft As Integer
+        Dim CropLeft As Integer = -1
         Dim CropRight As Integer
 
         For m = 0 To bmp2.Height - 1
@@ -1503,9 +1505,9 @@ Public Class ImgEdit
 
                 If c.R < 250 And c.G < 250 And c.B < 250 Then
 
-                    If CropLeft <= 0 And CropLeft < i Then CropLeft = i
+                    If CropLeft < 0 Then CropLeft = i
                     If i < CropLeft Then CropLeft = i
-                    If CropTop <= 0 And CropTop < m Then CropTop = m
+                    If CropTop < 0 Then CropTop = m
                     If CropRight <= bmp2.Width And CropRight < i Then CropRight = i
                     If CropBottom <= bmp2.Height And CropBottom < m Then CropBottom = m
                 End If
@@ -1514,6 +1516,8 @@ Public Class ImgEdit
         Next
 
         bmp1.UnlockBits(bmData)
+        ' A blank page has nothing to crop to.
+        If CropTop < 0 Then bmp2.Dispose() : Exit Sub
 
         Dim w, h As Integer
 
@@ -1735,9 +1739,9 @@ Public Class ImgEdit
 
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
-        If Red < 2 And Red > 5 Then Exit Sub
-        If Green < 2 And Green > 5 Then Exit Sub
-        If Blue < 2 And Blue > 5 Then Exit Sub
+        If Red < 2 Or Red > 5 Then Exit Sub
+        If Green < 2 Or Green > 5 Then Exit Sub
+        If Blue < 2 Or Blue > 5 Then Exit Sub
 
 
         Dim bmp2 As System.Drawing.Bitmap
@@ -2727,7 +2731,13 @@ Public Class ImgEdit
         p.StartInfo.WindowStyle = ProcessWindowStyle.Maximized
         p.StartInfo.FileName = "ocr.exe"
         p.StartInfo.WorkingDirectory = appPath
-        p.Start()
+        Try
+            p.Start()
+        Catch ex As Exception
+            ' No run started, so none will clear the flag.
+            IsOCRWorking = False
+            Throw
+        End Try
         p.PriorityBoostEnabled = True
         p.PriorityClass = ProcessPriorityClass.Normal
     End Sub
@@ -2740,7 +2750,7 @@ Public Class ImgEdit
         Dim timerCount As Integer
         Dim OCRText As String = ""
         timerCount = 0
-        Do While timerCount = 3
+        Do While timerCount < 3
 
             Threading.Thread.Sleep(1000)
             If IO.File.Exists(appPath & WorkingFile & ".map") = True Then

@@ -26,7 +26,7 @@ Friend Class Print
 			NPages = N_Pages
 			DoPrint()
 		Catch ex As Exception
-			
+			Throw
 		End Try
 	End Sub
 	Private Sub DoPrint()
@@ -40,11 +40,12 @@ Friend Class Print
 				' this line prints the image 
 				Dim result As Short = PrintDialog.ShowDialog
 				If result = System.Windows.Forms.DialogResult.OK Then
+					PageCount = 0
 					Document.Print()
 				End If
 			End If
 		Catch ex As Exception
-			
+			Throw
 		End Try
 	End Sub
 	
@@ -78,6 +79,7 @@ Friend Class Print
 			
 			e.Graphics.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
 			e.Graphics.DrawImage(Img, 0, 0)
+			Img.Dispose()
 			PageCount = PageCount + 1
 			' With NPages of 3, pages 0, 1 and 2 print; after the third PageCount is 3 and
 			' printing stops. With NPages of 0 one page prints.
@@ -88,7 +90,8 @@ Friend Class Print
 			End If
 			
 		Catch ex As Exception
-			
+			' A page that cannot be drawn ends the job.
+			PrintPage = False
 		End Try
 	End Sub
 	
