@@ -133,8 +133,11 @@ Public Class OutputTests
         If failFirst Then
             Dim path As String = Environment.GetEnvironmentVariable("PATH")
             Environment.SetEnvironmentVariable("PATH", "/usr/bin:/bin")
-            Assert.ThrowsAny(Of Exception)(Sub() ed.OCR_Image())
-            Environment.SetEnvironmentVariable("PATH", path)
+            Try
+                Assert.ThrowsAny(Of Exception)(Sub() ed.OCR_Image())
+            Finally
+                Environment.SetEnvironmentVariable("PATH", path)
+            End Try
         End If
         Dim folderBefore As String() = Directory.GetFiles(Application.StartupPath)
         ed.OCR_Image()
