@@ -62,7 +62,7 @@ Public Class BarcodeReader
 
 
     Event Scan_Result(ByVal BarcodeType As String, ByVal Result As String)
-    Event Scan_Finished(ByVal Sucess As Boolean)
+    Event Scan_Finished(ByVal Success As Boolean)
 
 
     Public Enum Barcode_Type
@@ -179,7 +179,6 @@ Public Class BarcodeReader
                 For c = 0 To NumberTypes
                     myType_Result = c
                     Dim myBarcodeScanner As BarcodeScanner = New BarcodeScanner(New DefBarcode(CType(myType_Result, DefBarcode.BarcodeType)))
-                    Dim str1 As StringBuilder = New StringBuilder()
                     Try
                         myBarcodeScanner.Scan(BitmapImage)
 
@@ -206,7 +205,6 @@ Public Class BarcodeReader
                 Next
             Else
                 Dim myBarcodeScanner As BarcodeScanner = New BarcodeScanner(New DefBarcode(CType(BarType, DefBarcode.BarcodeType)))
-                Dim str1 As StringBuilder = New StringBuilder()
                 Try
                     myBarcodeScanner.Scan(BitmapImage)
                     For Each result As BarcodesResult In myBarcodeScanner.Result()
@@ -300,7 +298,6 @@ Public Class BarcodeReader
                 For c = 0 To NumberTypes
                     myType_Result = c
                     Dim myBarcodeScanner As BarcodeScanner = New BarcodeScanner(New DefBarcode(CType(myType_Result, DefBarcode.BarcodeType)))
-                    Dim str1 As StringBuilder = New StringBuilder()
                     Try
                         myBarcodeScanner.Scan(BitmapImage)
                         For Each result As BarcodesResult In myBarcodeScanner.Result()
@@ -327,7 +324,6 @@ Public Class BarcodeReader
                 Next
             Else
                 Dim myBarcodeScanner As BarcodeScanner = New BarcodeScanner(New DefBarcode(CType(BarType, DefBarcode.BarcodeType)))
-                Dim str1 As StringBuilder = New StringBuilder()
                 Try
                     myBarcodeScanner.Scan(BitmapImage)
                     For Each result As BarcodesResult In myBarcodeScanner.Result()
@@ -407,7 +403,6 @@ Public Class BarcodeReader
                 For c = 0 To NumberTypes
                     myType_Result = c
                     Dim myBarcodeScanner As BarcodeScanner = New BarcodeScanner(New DefBarcode(CType(myType_Result, DefBarcode.BarcodeType)))
-                    Dim str1 As StringBuilder = New StringBuilder()
                     Try
                         myBarcodeScanner.Scan(BitmapImage)
                         For Each result As BarcodesResult In myBarcodeScanner.Result()
@@ -435,7 +430,6 @@ Public Class BarcodeReader
             Else
 
                 Dim myBarcodeScanner As BarcodeScanner = New BarcodeScanner(New DefBarcode(CType(BarType, DefBarcode.BarcodeType)))
-                Dim str1 As StringBuilder = New StringBuilder()
                 Try
                     myBarcodeScanner.Scan(BitmapImage)
                     For Each result As BarcodesResult In myBarcodeScanner.Result()

@@ -149,10 +149,6 @@ Friend Class BarcodeScanner
 
                     end_ -= 1
 
-                    Dim s As String = ""
-
-                    s &= sb.ToString()
-
                     ' Both the run before the first bar and the run after the last accepted one
                     ' must be at least PctMinWhiteSpace times the wide width.
                     b = cBarWidth(start_ - 1) >= cBCDef.PctMinWhiteSpace * cWWidth
@@ -166,7 +162,7 @@ Friend Class BarcodeScanner
                     If b Then
 
 
-                        Dim ss As [String] = cBCDef.Decode(sb.ToString())
+                        Dim ss As String = cBCDef.Decode(sb.ToString())
                         If ss <> "" Then
                             cResult.Add(ss)
                         End If
@@ -181,17 +177,17 @@ Friend Class BarcodeScanner
     End Sub
 
     Private Function NWBarType(ByVal Width As Integer, ByVal isBitToBit As Boolean) As Integer
-        Dim dummy As Double
-        Dim iqf As Integer
-        Dim q As Integer
+        Dim deviation As Double
+        Dim moduleWidth As Integer
+        Dim modules As Integer
 
 
         If isBitToBit = False Then
 
             ' With N = 3, W = 9 and tolerance 0.5, a width may be 3 pixels off. Width 6 ties and
             ' counts as wide, and width 13 returns -1.
-            dummy = Math.Min(Math.Abs(Width - cNWidth), Math.Abs(Width - cWWidth))
-            If dummy > (cWWidth - cNWidth) * cBCDef.PctNWTolerance Then
+            deviation = Math.Min(Math.Abs(Width - cNWidth), Math.Abs(Width - cWWidth))
+            If deviation > (cWWidth - cNWidth) * cBCDef.PctNWTolerance Then
                 Return -1
             Else
                 If Math.Abs(Width - cNWidth) < Math.Abs(Width - cWWidth) Then
@@ -202,22 +198,22 @@ Friend Class BarcodeScanner
             End If
         Else
 
-            dummy = Math.Min(Math.Abs(Width - cNWidth), Math.Abs(Width - cWWidth))
+            deviation = Math.Min(Math.Abs(Width - cNWidth), Math.Abs(Width - cWWidth))
             ' Module width is the wide width over BarWidths: W = 12 and BarWidths = 4 give 3, and
             ' width 7 rounds to 2 modules, which is wide. Math.Round rounds halves to even.
             ' Quotients outside 1 to 4, and a module width of 0, yield 0.
-            iqf = CInt(Math.Round((cWWidth) / cBCDef.BarWidths))
-            q = 0
-            If iqf <> 0 Then
-                q = CInt(Math.Round((Width) / iqf))
-                If dummy > (cWWidth - cNWidth) * cBCDef.PctNWTolerance Then Return -1
-                If q = 1 Then
+            moduleWidth = CInt(Math.Round(cWWidth / cBCDef.BarWidths))
+            modules = 0
+            If moduleWidth <> 0 Then
+                modules = CInt(Math.Round(Width / moduleWidth))
+                If deviation > (cWWidth - cNWidth) * cBCDef.PctNWTolerance Then Return -1
+                If modules = 1 Then
                     Return 0
-                ElseIf q = 2 Then
+                ElseIf modules = 2 Then
                     Return 1
-                ElseIf q = 3 Then
+                ElseIf modules = 3 Then
                     Return 2
-                ElseIf q = 4 Then
+                ElseIf modules = 4 Then
                     Return 3
                 End If
 
@@ -228,21 +224,21 @@ Friend Class BarcodeScanner
     End Function
 
     Private Function CalcNWWidth(ByVal Pos As Integer, ByVal Length As Integer) As Boolean
-        Dim tmp As Integer
-        Dim tmp2 As Integer
+        Dim narrow As Integer
+        Dim wide As Integer
         Dim a As Double
-        Dim M As Double
+        Dim maxDeviation As Double
         Dim i As Integer
 
-        tmp = cBarWidth(Pos)
-        tmp2 = cBarWidth(Pos)
+        narrow = cBarWidth(Pos)
+        wide = cBarWidth(Pos)
         For i = 0 To Length - 1
             a = cBarWidth(Pos + i)
-            If a > (tmp2) Then
-                tmp2 = CInt(a)
+            If a > wide Then
+                wide = CInt(a)
             End If
-            If a < tmp Then
-                tmp = CInt(a)
+            If a < narrow Then
+                narrow = CInt(a)
             End If
 
         Next i
@@ -250,25 +246,25 @@ Friend Class BarcodeScanner
         ' Rejects a window whose widest run exceeds the narrowest times MaxFktNW. Widths 2,2,6,2,5
         ' with MaxFktNW 4 and tolerance 0.25 pass, since 6 <= 8 and the worst deviation, 1, is
         ' within (6-2)*0.25, giving N = 2 and W = 6.
-        If ((tmp) * (cBCDef.MaxFktNW)) < (tmp2) Then
+        If narrow * cBCDef.MaxFktNW < wide Then
             cWWidth = 0
             cNWidth = 0
             Return False
         End If
-        M = 0
+        maxDeviation = 0
         For i = 0 To Length - 1
-            a = Math.Min(Math.Abs(cBarWidth(Pos + i) - tmp), Math.Abs(cBarWidth(Pos + i) - tmp2))
-            If a > M Then
-                M = a
+            a = Math.Min(Math.Abs(cBarWidth(Pos + i) - narrow), Math.Abs(cBarWidth(Pos + i) - wide))
+            If a > maxDeviation Then
+                maxDeviation = a
             End If
         Next i
-        If M > (tmp2 - tmp) * cBCDef.PctNWTolerance Then
+        If maxDeviation > (wide - narrow) * cBCDef.PctNWTolerance Then
             cWWidth = 0
             cNWidth = 0
             Return False
         End If
-        cWWidth = CInt(tmp2)
-        cNWidth = CInt(tmp)
+        cWWidth = wide
+        cNWidth = narrow
         Return True
     End Function
 

@@ -969,7 +969,7 @@ Partial Friend Class DefBarcode
 
         Dim s As String = ""
         Dim s2 As String = ""
-        Dim sb, sbI2O5 As New System.Text.StringBuilder
+        Dim sb As New System.Text.StringBuilder
         Dim BarTypeString As String = ""
         Dim i As Integer = offset
         Dim symbolsCenter As BarcodeSymbols = Nothing
@@ -977,8 +977,8 @@ Partial Friend Class DefBarcode
         Dim StartSymbolSet As Boolean = False
         Dim SymbolFound As Boolean = False
         Dim MorePossibleSymbols As Boolean = True
-        Dim SiegStart As String = ""
-        Dim SiegEnd As String = ""
+        Dim StartText As String = ""
+        Dim StopText As String = ""
 
 
         If symbol.Length < MinBarCount Then Return ""
@@ -990,7 +990,7 @@ Partial Friend Class DefBarcode
                 StartSymbolSet = False
             Else
                 StartSymbolSet = True
-                SiegStart = StartSymbolA.Text
+                StartText = StartSymbolA.Text
                 sb.Append(StartSymbolA.Text)
                 ' The extra 1 skips the narrow gap after each character, which the seven-element
                 ' Codabar encodings do not include, so each character spans 8 positions. For
@@ -1004,7 +1004,7 @@ Partial Friend Class DefBarcode
                 StartSymbolSet = False
             Else
                 StartSymbolSet = True
-                SiegStart = StartSymbolB.Text
+                StartText = StartSymbolB.Text
                 sb.Append(StartSymbolB.Text)
                 i += StartSymbolB.Encoding.Length + 1
             End If
@@ -1015,7 +1015,7 @@ Partial Friend Class DefBarcode
                 StartSymbolSet = False
             Else
                 StartSymbolSet = True
-                SiegStart = StartSymbolC.Text
+                StartText = StartSymbolC.Text
                 sb.Append(StartSymbolC.Text)
                 i += StartSymbolC.Encoding.Length + 1
             End If
@@ -1026,7 +1026,7 @@ Partial Friend Class DefBarcode
                 StartSymbolSet = False
             Else
                 StartSymbolSet = True
-                SiegStart = StartSymbolD.Text
+                StartText = StartSymbolD.Text
                 sb.Append(StartSymbolD.Text)
                 i += StartSymbolD.Encoding.Length + 1
             End If
@@ -1232,10 +1232,8 @@ Partial Friend Class DefBarcode
                     If symbols Is Nothing Then
                         Return ""
                     Else
-                        Dim s1 As String = ""
                         'Drop the last decoded symbol (the check character) and return the decoded string
-                        s1 = Mid(sb.ToString, 1, sb.Length - (SymbolLen))
-                        Return s1
+                        Return Mid(sb.ToString, 1, sb.Length - SymbolLen)
                     End If
                 Else
                     'i is invalid, the barcode cannot be decoded.

@@ -91,9 +91,7 @@ Public Class clsImgManager
     ''' </summary>
     Default Readonly Property GetMimeType(ByVal bmImage As Bitmap) As String
         Get
-            Dim mimeType As String = ""
-            mimeType = MimeTypeFromImageFormat(bmImage.RawFormat)
-            Return mimeType
+            Return MimeTypeFromImageFormat(bmImage.RawFormat)
         End Get
     End Property
 
@@ -101,8 +99,7 @@ Public Class clsImgManager
     Public ReadOnly Property IsMultipage(ByVal bmImage As Bitmap) As Boolean
         Get
             ' Multipage check
-            Dim FrameCount As Integer = 1
-            FrameCount = Me.GetPagesCount(bmImage)
+            Dim FrameCount As Integer = Me.GetPagesCount(bmImage)
             ' Any count other than 1, including 0, reports multipage.
             If FrameCount = 1 Then
                 Return False
@@ -145,15 +142,13 @@ Public Class clsImgManager
 
     Function GetPagesCount(ByVal Imagem As Image) As Integer
         'returning # pages
-        Dim iCount As Integer = 0
         Dim objDimension As FrameDimension
         Dim objGuid As System.Guid
         ' Counts frames along the first dimension only, so the result is pages for a TIFF and
         ' animation frames for a GIF.
         objGuid = Imagem.FrameDimensionsList(0)
         objDimension = New FrameDimension(objGuid)
-        iCount = Imagem.GetFrameCount(objDimension)
-        Return iCount
+        Return Imagem.GetFrameCount(objDimension)
     End Function
 
     Private Shared Sub SetIndexedPixel(ByVal x As Integer, ByVal y As Integer, ByVal bmd As BitmapData, ByVal pixel As Boolean)
@@ -192,10 +187,10 @@ Public Class clsImgManager
         For y As Integer = 0 To img.Height - 1 Step 1
             For x = 0 To img.Width - 1 Step 1
                 Dim i As Integer = y * bmSrc.Stride + x * 4
-                Dim iOriginal As Color = Color.FromArgb(System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i + 2), _
+                Dim original As Color = Color.FromArgb(System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i + 2), _
                                                         System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i + 1), _
                                                         System.Runtime.InteropServices.Marshal.ReadByte(bmSrc.Scan0, i))
-                If iOriginal.GetBrightness() > 0.5F Then SetIndexedPixel(x, y, bmd_dest, True)
+                If original.GetBrightness() > 0.5F Then SetIndexedPixel(x, y, bmd_dest, True)
             Next
         Next
         bm_dest.UnlockBits(bmd_dest)
