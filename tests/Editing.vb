@@ -1,5 +1,5 @@
 ''' <summary>
-''' E5-E8, E10: page operations on a TIFF on disk, deskew, auto-crop, the mouse selection and
+''' Page operations on a TIFF on disk, deskew, auto-crop, the mouse selection and
 ''' saving. Pages are solid colours named by letter (Code: index = red + 2 green + 4 blue).
 ''' </summary>
 Public Class EditingTests

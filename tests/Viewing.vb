@@ -1,5 +1,5 @@
 Public Class ViewingTests
-    Shared ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "t-view")
+    Shared ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "ViewingTests")
 
     ' A w x h bitmap in colour c with a red 10 x 10 block at its top-left corner.
     Shared Function Marked(w As Integer, h As Integer, c As Color) As Bitmap

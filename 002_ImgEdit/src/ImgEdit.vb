@@ -29,12 +29,12 @@ Public Class ImgEdit
 
     'Members
 
-    Private tmpBitmap As Bitmap
+    Private GlassBitmap As Bitmap
 
     Private tmpImgWidth As Integer
     Private tmpImgHeight As Integer
     Private WithEvents frame As frmGlass
-    Private tempZoom As Integer
+    Private GlassOffset As Integer
 
     'Mouse Position
     Private MouseX As Integer
@@ -161,11 +161,11 @@ Public Class ImgEdit
             ' annotations.
             If v_init Then
                 Dim sBrush As SolidBrush
-                Dim StringFormtat As StringFormat
+                Dim VerticalFormat As StringFormat
                 sBrush = New SolidBrush(Color.Black)
-                StringFormtat = New StringFormat
-                StringFormtat.FormatFlags = StringFormatFlags.DirectionVertical
-                g.DrawString("ImgEdit - Demo" + vbCrLf + "www.cyrania.com", New Font("Arial", 24, FontStyle.Bold), sBrush, 10, 10, StringFormtat)
+                VerticalFormat = New StringFormat
+                VerticalFormat.FormatFlags = StringFormatFlags.DirectionVertical
+                g.DrawString("ImgEdit - Demo" + vbCrLf + "www.cyrania.com", New Font("Arial", 24, FontStyle.Bold), sBrush, 10, 10, VerticalFormat)
             End If
 
             p.Dispose()
@@ -296,8 +296,6 @@ Public Class ImgEdit
                     pt.Offset(dragOffset.X, dragOffset.Y)
                     ' Keeps the object from being moved to a negative image coordinate.
                     If pt.X < 0 Or pt.Y < 0 Then Exit Sub
-
-                    Dim nextX As Integer = e.X - (SelectedObject.Width + dragOffset.X)
 
                     ' Stops moving once the pointer passes the right or bottom edge of the drawn
                     ' image.
@@ -452,9 +450,8 @@ Public Class ImgEdit
     ''' offset. Zoom 1.5 gives 15 and zoom 2.0 gives 20.
     ''' </summary>
     Private Sub frame_ZoomChanged(ByVal zoom As Double) Handles frame.ZoomChanged
-        tempZoom = 0
-        tempZoom = tempZoom + zoom * 10
-        If tempZoom = 10 Then tempZoom = 0
+        GlassOffset = zoom * 10
+        If GlassOffset = 10 Then GlassOffset = 0
         RepaintCroppedPicture()
     End Sub
 #End Region
@@ -801,10 +798,9 @@ Public Class ImgEdit
 
         CloseGlass()
 
-        Dim Temp As Single
-        Temp = Zoom * 1.5F
-        If Temp <= 10 Then
-            Zoom = Temp
+        Dim NewZoom As Single = Zoom * 1.5F
+        If NewZoom <= 10 Then
+            Zoom = NewZoom
             UpdateZoom()
         End If
 
@@ -817,11 +813,10 @@ Public Class ImgEdit
 
         CloseGlass()
 
-        Dim Temp As Single
-        Temp = Zoom / 1.5F
+        Dim NewZoom As Single = Zoom / 1.5F
         ' The lower limit is 0.05; a step that would go below it leaves zoom unchanged.
-        If Temp >= 0.05 Then
-            Zoom = Temp
+        If NewZoom >= 0.05 Then
+            Zoom = NewZoom
 
             UpdateZoom()
         End If
@@ -833,8 +828,7 @@ Public Class ImgEdit
     ''' <summary>
     ''' The fit is sized on the control's whole area, as if the scroll bars were gone (under Mono
     ''' ClientRectangle does not exclude them). Best fit keeps a 10-pixel allowance: an 800 x 600
-    ''' client and a 1590 x 1190 image give min(800/1600, 600/1200) = 0.5. ImgFit stores 0, 1 or 2
-    ''' in enum order.
+    ''' client and a 1590 x 1190 image give min(800/1600, 600/1200) = 0.5.
     ''' </summary>
     Public Sub FitTo(ByVal [Option] As ImageFit, ByVal Repaint As Boolean)
         HasSelection = False
@@ -843,7 +837,7 @@ Public Class ImgEdit
         CloseGlass()
         If Not (DisplayedBitmap Is Nothing) Then
             If [Option] = ImageFit.BestFit Then
-                ImgFit = 0
+                ImgFit = ImageFit.BestFit
                 Dim rc As Rectangle
                 rc = New Rectangle(0, 0, Me.Width, Me.Height)
                 Zoom = Math.Min(CType(rc.Width, Single) / CType(DisplayedBitmap.Width + 10, Single), CType(rc.Height, Single) / CType(DisplayedBitmap.Height + 10, Single))
@@ -851,7 +845,7 @@ Public Class ImgEdit
 
             End If
             If [Option] = ImageFit.FitToWidth Then
-                ImgFit = 1
+                ImgFit = ImageFit.FitToWidth
                 Dim rc As Rectangle
                 rc = New Rectangle(0, 0, Me.Width, Me.Height)
                 ' Fit to width allows 50 pixels: an 800-pixel client and a 1550-pixel image give
@@ -861,7 +855,7 @@ Public Class ImgEdit
 
             End If
             If [Option] = ImageFit.OriginalSize Then
-                ImgFit = 2
+                ImgFit = ImageFit.OriginalSize
 
                 Zoom = 1
                 If Repaint Then UpdateZoom()
@@ -976,19 +970,17 @@ Public Class ImgEdit
                 ' On the last page nothing happens.
                 If (SelectedPage < (N_Pages - 1)) Then
                     SelectedPage = SelectedPage + 1
-                    Dim Temp As Integer = -1
-
                     ' A cached edit, when present, wins over the original frame.
-                    Temp = VerifyImage(SelectedPage)
+                    Dim CachedPage As Integer = VerifyImage(SelectedPage)
 
-                    If (Temp = -1) Then
+                    If (CachedPage = -1) Then
                         DisplayedBitmap.Dispose()
                         DisplayedBitmap = Manager.GetSpecificPage(OriginalBitmap, SelectedPage)
                         FitTo(ImgFit, True)
 
                     Else
                         DisplayedBitmap.Dispose()
-                        DisplayedBitmap = GetUpdatedImage(Temp)
+                        DisplayedBitmap = GetUpdatedImage(CachedPage)
                         FitTo(ImgFit, True)
                     End If
                 End If
@@ -1005,18 +997,16 @@ Public Class ImgEdit
             If (IsMultipage = True) Then
                 If (SelectedPage > 0) Then
                     SelectedPage = SelectedPage - 1
-                    Dim Temp As Integer = -1
+                    Dim CachedPage As Integer = VerifyImage(SelectedPage)
 
-                    Temp = VerifyImage(SelectedPage)
-
-                    If (Temp = -1) Then
+                    If (CachedPage = -1) Then
                         DisplayedBitmap.Dispose()
                         DisplayedBitmap = Manager.GetSpecificPage(OriginalBitmap, SelectedPage)
                         FitTo(ImgFit, True)
 
                     Else
                         DisplayedBitmap.Dispose()
-                        DisplayedBitmap = GetUpdatedImage(Temp)
+                        DisplayedBitmap = GetUpdatedImage(CachedPage)
                         FitTo(ImgFit, True)
                     End If
                 End If
@@ -1036,18 +1026,16 @@ Public Class ImgEdit
                 ' change.
                 If (SelectedPage >= 0 And SelectedPage <= (N_Pages - 1)) Then
 
-                    Dim Temp As Integer = -1
+                    Dim CachedPage As Integer = VerifyImage(Page)
 
-                    Temp = VerifyImage(Page)
-
-                    If (Temp = -1) Then
+                    If (CachedPage = -1) Then
                         DisplayedBitmap.Dispose()
                         DisplayedBitmap = Manager.GetSpecificPage(OriginalBitmap, Page)
                         FitTo(ImgFit, True)
 
                     Else
                         DisplayedBitmap.Dispose()
-                        DisplayedBitmap = GetUpdatedImage(Temp)
+                        DisplayedBitmap = GetUpdatedImage(CachedPage)
                         FitTo(ImgFit, True)
                     End If
                 End If
@@ -1064,10 +1052,9 @@ Public Class ImgEdit
     Public Sub OpenGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         If IsGlassEnabled = False Then Exit Sub
-        tmpBitmap = Nothing
-        tmpBitmap = New Bitmap(Pwidth, Pheight)
-        tmpBitmap.SetResolution(96, 96)
-        Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(tmpBitmap)
+        GlassBitmap = New Bitmap(Pwidth, Pheight)
+        GlassBitmap.SetResolution(96, 96)
+        Dim g As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(GlassBitmap)
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
         g.DrawImage(DisplayedBitmap, New Rectangle(0, 0, Pwidth, Pheight))
         g.Dispose()
@@ -1116,14 +1103,14 @@ Public Class ImgEdit
     End Sub
 
     ''' <summary>
-    ''' Samples tmpBitmap starting 50 pixels left of and above the pointer, translated into the
+    ''' Samples GlassBitmap starting 50 pixels left of and above the pointer, translated into the
     ''' drawn image's coordinates. The sample is the picture box size divided by the glass zoom, so
     ''' a 200-pixel box at zoom 2 shows 100 source pixels at double size.
     ''' </summary>
     Private Sub RepaintCroppedPicture()
         If IsGlassEnabled = False Then Exit Sub
         If DisplayedBitmap Is Nothing Then Exit Sub
-        If tmpBitmap Is Nothing Then Exit Sub
+        If GlassBitmap Is Nothing Then Exit Sub
 
         tmpImgWidth = frame.pic.Width
         tmpImgHeight = frame.pic.Height
@@ -1131,7 +1118,7 @@ Public Class ImgEdit
         Dim bmp As Bitmap = New Bitmap(tmpImgWidth, tmpImgHeight)
         Dim g As Graphics = Graphics.FromImage(bmp)
         g.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBicubic
-        g.DrawImage(tmpBitmap, New Rectangle(0, 0, tmpImgWidth, tmpImgHeight), (MouseX - 50) - Px + tempZoom, (MouseY - 50) - Py + tempZoom, CInt(tmpImgWidth / frame.Zoom), CInt(tmpImgHeight / frame.Zoom), GraphicsUnit.Pixel)
+        g.DrawImage(GlassBitmap, New Rectangle(0, 0, tmpImgWidth, tmpImgHeight), (MouseX - 50) - Px + GlassOffset, (MouseY - 50) - Py + GlassOffset, CInt(tmpImgWidth / frame.Zoom), CInt(tmpImgHeight / frame.Zoom), GraphicsUnit.Pixel)
         g.Dispose()
         If frame.pic.Image IsNot Nothing Then frame.pic.Image.Dispose()
         frame.pic.Image = bmp
@@ -1176,10 +1163,10 @@ Public Class ImgEdit
     End Sub
 
     ''' <summary>
-    ''' Appends pages StartPage through EndPage of New_Filename to the end of the current file. dst
-    ''' is the file the pages come from, opened read-only; src is the current file, opened for
-    ''' writing. Both files must report FreeImage file type 18. EndPage must be less than
-    ''' New_Filename's page count. The displayed image is not reloaded afterward.
+    ''' Appends pages StartPage through EndPage of New_Filename to the end of the current file.
+    ''' Source is the file the pages come from, opened read-only; Target is the current file, opened
+    ''' for writing. Both files must be TIFF. EndPage must be less than New_Filename's page count.
+    ''' The displayed image is not reloaded afterward.
     ''' </summary>
     Public Sub AppendPage(ByVal New_Filename As String, ByVal StartPage As Integer, ByVal EndPage As Integer)
         HasSelection = False
@@ -1203,31 +1190,31 @@ Public Class ImgEdit
             End If
 
 
-            Dim src As UInteger = 0
-            Dim Source_FileType, Target_FileType As Integer
-            Source_FileType = -1
+            Dim Target As UInteger = 0
+            Dim Target_FileType, Source_FileType As Integer
             Target_FileType = -1
+            Source_FileType = -1
 
-            Dim Target_Pages As Integer = 0
+            Dim Source_Pages As Integer = 0
 
-            Source_FileType = FreeImageAPI.FreeImage.GetFileType(FileName, 0)
-            Target_FileType = FreeImageAPI.FreeImage.GetFileType(New_Filename, 0)
-            src = 0
-            If (Source_FileType = 18 And Target_FileType = 18) Then
+            Target_FileType = FreeImageAPI.FreeImage.GetFileType(FileName, 0)
+            Source_FileType = FreeImageAPI.FreeImage.GetFileType(New_Filename, 0)
+            Target = 0
+            If (Target_FileType = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF And Source_FileType = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF) Then
                 Dim i As Integer
-                Dim dst As UInteger = 0
+                Dim Source As UInteger = 0
                 Dim lockedPage As UInteger = 0
-                src = FreeImageAPI.FreeImage.OpenMultiBitmap(Source_FileType, FileName, False, False, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
-                dst = FreeImageAPI.FreeImage.OpenMultiBitmap(Target_FileType, New_Filename, False, True, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
-                If (src = 0) Or (dst = 0) Then
-                    If Not (src = 0) Then FreeImageAPI.FreeImage.CloseMultiBitmap(src, 0)
-                    If Not (dst = 0) Then FreeImageAPI.FreeImage.CloseMultiBitmap(dst, 0)
+                Target = FreeImageAPI.FreeImage.OpenMultiBitmap(Target_FileType, FileName, False, False, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+                Source = FreeImageAPI.FreeImage.OpenMultiBitmap(Source_FileType, New_Filename, False, True, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+                If (Target = 0) Or (Source = 0) Then
+                    If Not (Target = 0) Then FreeImageAPI.FreeImage.CloseMultiBitmap(Target, 0)
+                    If Not (Source = 0) Then FreeImageAPI.FreeImage.CloseMultiBitmap(Source, 0)
                     Exit Sub
                 Else
-                    Target_Pages = FreeImageAPI.FreeImage.GetPageCount(dst)
-                    If EndPage > Target_Pages - 1 Then
-                        FreeImageAPI.FreeImage.CloseMultiBitmap(dst, 0)
-                        FreeImageAPI.FreeImage.CloseMultiBitmap(src, 0)
+                    Source_Pages = FreeImageAPI.FreeImage.GetPageCount(Source)
+                    If EndPage > Source_Pages - 1 Then
+                        FreeImageAPI.FreeImage.CloseMultiBitmap(Source, 0)
+                        FreeImageAPI.FreeImage.CloseMultiBitmap(Target, 0)
                         Exit Sub
                     Else
                         i = 0
@@ -1235,12 +1222,12 @@ Public Class ImgEdit
                         For i = StartPage To EndPage
                             ' Each page is locked in the source file, appended, and unlocked with
                             ' no changes, so the source file is never modified.
-                            lockedPage = FreeImageAPI.FreeImage.LockPage(dst, i)
-                            FreeImageAPI.FreeImage.AppendPage(src, lockedPage)
-                            FreeImageAPI.FreeImage.UnlockPage(dst, lockedPage, False)
+                            lockedPage = FreeImageAPI.FreeImage.LockPage(Source, i)
+                            FreeImageAPI.FreeImage.AppendPage(Target, lockedPage)
+                            FreeImageAPI.FreeImage.UnlockPage(Source, lockedPage, False)
                         Next
-                        FreeImageAPI.FreeImage.CloseMultiBitmap(dst, 0)
-                        FreeImageAPI.FreeImage.CloseMultiBitmap(src, 0)
+                        FreeImageAPI.FreeImage.CloseMultiBitmap(Source, 0)
+                        FreeImageAPI.FreeImage.CloseMultiBitmap(Target, 0)
 
                     End If
                 End If
@@ -1278,42 +1265,42 @@ Public Class ImgEdit
             End If
 
 
-            Dim Source_FileType, Target_FileType As Integer
-            Source_FileType = -1
+            Dim Target_FileType, Source_FileType As Integer
             Target_FileType = -1
+            Source_FileType = -1
 
-            Dim Target_Pages As Integer = 0
+            Dim Source_Pages As Integer = 0
 
-            Source_FileType = FreeImageAPI.FreeImage.GetFileType(FileName, 0)
-            Target_FileType = FreeImageAPI.FreeImage.GetFileType(New_Filename, 0)
-            If (Source_FileType = 18 And Target_FileType = 18) Then
+            Target_FileType = FreeImageAPI.FreeImage.GetFileType(FileName, 0)
+            Source_FileType = FreeImageAPI.FreeImage.GetFileType(New_Filename, 0)
+            If (Target_FileType = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF And Source_FileType = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF) Then
                 Dim i As Integer
-                Dim Source As UInteger = 0
                 Dim Target As UInteger = 0
+                Dim Source As UInteger = 0
                 Dim lockedPage As UInteger = 0
-                Source = FreeImageAPI.FreeImage.OpenMultiBitmap(Source_FileType, FileName, False, False, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
-                Target = FreeImageAPI.FreeImage.OpenMultiBitmap(Target_FileType, New_Filename, False, True, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
-                If (Source = 0) Or (Target = 0) Then
-                    If Not (Source = 0) Then FreeImageAPI.FreeImage.CloseMultiBitmap(Source, 0)
+                Target = FreeImageAPI.FreeImage.OpenMultiBitmap(Target_FileType, FileName, False, False, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+                Source = FreeImageAPI.FreeImage.OpenMultiBitmap(Source_FileType, New_Filename, False, True, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
+                If (Target = 0) Or (Source = 0) Then
                     If Not (Target = 0) Then FreeImageAPI.FreeImage.CloseMultiBitmap(Target, 0)
+                    If Not (Source = 0) Then FreeImageAPI.FreeImage.CloseMultiBitmap(Source, 0)
                     Exit Sub
                 Else
-                    Target_Pages = FreeImageAPI.FreeImage.GetPageCount(Target)
-                    If EndPage > Target_Pages - 1 Then
-                        FreeImageAPI.FreeImage.CloseMultiBitmap(Target, 0)
+                    Source_Pages = FreeImageAPI.FreeImage.GetPageCount(Source)
+                    If EndPage > Source_Pages - 1 Then
                         FreeImageAPI.FreeImage.CloseMultiBitmap(Source, 0)
+                        FreeImageAPI.FreeImage.CloseMultiBitmap(Target, 0)
 
                         Exit Sub
                     Else
                         i = 0
 
                         For i = StartPage To EndPage
-                            lockedPage = FreeImageAPI.FreeImage.LockPage(Target, i)
-                            FreeImageAPI.FreeImage.InsertPage(Source, Begin_At, lockedPage)
-                            FreeImageAPI.FreeImage.UnlockPage(Target, lockedPage, False)
+                            lockedPage = FreeImageAPI.FreeImage.LockPage(Source, i)
+                            FreeImageAPI.FreeImage.InsertPage(Target, Begin_At, lockedPage)
+                            FreeImageAPI.FreeImage.UnlockPage(Source, lockedPage, False)
                         Next
-                        FreeImageAPI.FreeImage.CloseMultiBitmap(Target, 0)
                         FreeImageAPI.FreeImage.CloseMultiBitmap(Source, 0)
+                        FreeImageAPI.FreeImage.CloseMultiBitmap(Target, 0)
                     End If
                 End If
             End If
@@ -1390,8 +1377,8 @@ Public Class ImgEdit
 
 
     ''' <summary>
-    ''' Returns 0 for files that are not FreeImage type 18 and for files that cannot be opened. The
-    ''' file is opened read-only.
+    ''' Returns 0 for files that are not TIFF and for files that cannot be opened. The file is
+    ''' opened read-only.
     ''' </summary>
     Public Function GetPageCount(ByVal Filename As String) As Integer
         Dim Source As UInteger = 0
@@ -1399,7 +1386,7 @@ Public Class ImgEdit
         Dim Source_Pages As Integer = 0
 
         Source_FileType = FreeImageAPI.FreeImage.GetFileType(Filename, 0)
-        If Not (Source_FileType = 18) Then Return 0
+        If Not (Source_FileType = FreeImageAPI.FREE_IMAGE_FORMAT.FIF_TIFF) Then Return 0
 
         Source = FreeImageAPI.FreeImage.OpenMultiBitmap(Source_FileType, Filename, False, True, True, FreeImageAPI.FREE_IMAGE_LOAD_FLAGS.DEFAULT)
         If Not (Source = 0) Then
@@ -1425,7 +1412,7 @@ Public Class ImgEdit
             ' Images that are not 1bpp are first redrawn into a 24bpp copy. A 1bpp image is cloned
             ' as it is.
             If Not (DisplayedBitmap.PixelFormat = Imaging.PixelFormat.Format1bppIndexed) Then
-                bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+                bmp2 = Transform_24bpp(DisplayedBitmap)
             Else
                 bmp2 = CType(DisplayedBitmap.Clone, Bitmap)
             End If
@@ -1480,14 +1467,11 @@ Public Class ImgEdit
         bmp2.SetResolution(DisplayedBitmap.HorizontalResolution, DisplayedBitmap.VerticalResolution)
 
 
-        Dim bmp1 As Bitmap
-
-        bmp1 = bmp2
         Dim bmData As System.Drawing.Imaging.BitmapData
 
         rc = New Rectangle(0, 0, bmp2.Width, bmp2.Height)
 
-        bmData = bmp1.LockBits(rc, System.Drawing.Imaging.ImageLockMode.[ReadOnly], bmp2.PixelFormat)
+        bmData = bmp2.LockBits(rc, System.Drawing.Imaging.ImageLockMode.[ReadOnly], bmp2.PixelFormat)
 
 
         Dim CropTop As Integer = -1
@@ -1515,7 +1499,7 @@ Public Class ImgEdit
             Next
         Next
 
-        bmp1.UnlockBits(bmData)
+        bmp2.UnlockBits(bmData)
         ' A blank page has nothing to crop to.
         If CropTop < 0 Then bmp2.Dispose() : Exit Sub
 
@@ -1604,7 +1588,7 @@ Public Class ImgEdit
 
         Dim g As System.Drawing.Graphics
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         g = System.Drawing.Graphics.FromImage(bmp2)
         g.FillRectangle(Brushes.White, Selection_Rectangle)
         g.Dispose()
@@ -1638,7 +1622,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.Grayscale(bmp2)) Then Exit Sub
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
         bmp2.Dispose()
@@ -1661,7 +1645,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.Invert(bmp2)) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -1690,7 +1674,7 @@ Public Class ImgEdit
         ' outside that range.
         If Value < -100 Or Value > 100 Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.Brightness(bmp2, Value)) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -1715,7 +1699,7 @@ Public Class ImgEdit
         If DisplayedBitmap Is Nothing Then Exit Sub
         If Value < -100 Or Value > 100 Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.Contrast(bmp2, Value)) Then Exit Sub
 
 
@@ -1745,7 +1729,7 @@ Public Class ImgEdit
 
 
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.Gamma(bmp2, Red, Green, Blue)) Then Exit Sub
 
@@ -1779,7 +1763,7 @@ Public Class ImgEdit
 
 
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.Color(bmp2, Red, Green, Blue)) Then Exit Sub
 
@@ -1809,7 +1793,7 @@ Public Class ImgEdit
         If DisplayedBitmap Is Nothing Then Exit Sub
 
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.Smooth(bmp2, 1)) Then Exit Sub
 
@@ -1837,7 +1821,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.GaussianBlur(bmp2, 4)) Then Exit Sub
 
@@ -1863,7 +1847,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.MeanRemoval(bmp2, 9)) Then Exit Sub
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
         bmp2.Dispose()
@@ -1889,7 +1873,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.Sharpen(bmp2, 11)) Then Exit Sub
 
@@ -1916,7 +1900,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.EmbossLaplacian(bmp2)) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -1942,7 +1926,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.EdgeDetectQuick(bmp2)) Then Exit Sub
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
         bmp2.Dispose()
@@ -1967,7 +1951,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.RandomJitter(bmp2, 5)) Then Exit Sub
 
 
@@ -1995,7 +1979,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
 
         If Not (Filters.Swirl(bmp2, 0.04, AntiAlias)) Then Exit Sub
@@ -2024,7 +2008,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
 
         If Not (Filters.Sphere(bmp2, AntiAlias)) Then Exit Sub
@@ -2052,7 +2036,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.Ripple(bmp2, 15.0R, AntiAlias)) Then Exit Sub
 
@@ -2079,7 +2063,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.Moire(bmp2, 3)) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -2105,7 +2089,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.Water(bmp2, 15.0R, AntiAlias)) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -2131,7 +2115,7 @@ Public Class ImgEdit
         CloseGlass()
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.Pixelate(bmp2, 15S, Grid)) Then Exit Sub
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
         bmp2.Dispose()
@@ -2158,7 +2142,7 @@ Public Class ImgEdit
         If Value <= 0 Or Value > 255 Then Exit Sub
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.MathFilter(bmp2, 1S, CByte(Value))) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -2185,7 +2169,7 @@ Public Class ImgEdit
         If Value <= 0 Or Value > 255 Then Exit Sub
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.MathFilter(bmp2, 2S, CByte(Value))) Then Exit Sub
 
@@ -2214,7 +2198,7 @@ Public Class ImgEdit
         If Value <= 0 Or Value > 255 Then Exit Sub
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.MathFilter(bmp2, 3S, CByte(Value))) Then Exit Sub
 
@@ -2243,7 +2227,7 @@ Public Class ImgEdit
 
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.S_EdgesVert(bmp2)) Then Exit Sub
 
@@ -2271,7 +2255,7 @@ Public Class ImgEdit
 
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
 
         If Not (Filters.S_EdgesHor(bmp2)) Then Exit Sub
 
@@ -2300,7 +2284,7 @@ Public Class ImgEdit
         If Value <= 0 Or Value > 255 Then Exit Sub
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.Homogenity(bmp2, CByte(Value))) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -2327,7 +2311,7 @@ Public Class ImgEdit
         If Value <= 0 Or Value > 255 Then Exit Sub
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.S_EdgesDirect(bmp2, CByte(Value))) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -2354,7 +2338,7 @@ Public Class ImgEdit
         If Value <= 0 Or Value > 255 Then Exit Sub
         If DisplayedBitmap Is Nothing Then Exit Sub
         Dim bmp2 As System.Drawing.Bitmap
-        bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+        bmp2 = Transform_24bpp(DisplayedBitmap)
         If Not (Filters.EdgeEnhance(bmp2, CByte(Value))) Then Exit Sub
 
         DisplayedBitmap = CType(bmp2.Clone, Bitmap)
@@ -2376,10 +2360,10 @@ Public Class ImgEdit
 
 #Region "Convert Pixel Format Functions"
     ''' <summary>
-    ''' Despite the name, this copies any format into a new 24bpp bitmap with the same DPI. The
-    ''' explicit size in DrawImage prevents rescaling when the source DPI differs from the target's.
+    ''' Copies any format into a new 24bpp bitmap with the same DPI. The explicit size in
+    ''' DrawImage prevents rescaling when the source DPI differs from the target's.
     ''' </summary>
-    Private Function Transform_1bpp_24bpp(ByVal bm As Bitmap) As Bitmap
+    Private Function Transform_24bpp(ByVal bm As Bitmap) As Bitmap
 
         Dim bmp As Bitmap
 
@@ -2458,7 +2442,7 @@ Public Class ImgEdit
             Dim Bmp2 As Bitmap
             Dim sBrush As SolidBrush
             sBrush = New SolidBrush(Color.Black)
-            Bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+            Bmp2 = Transform_24bpp(DisplayedBitmap)
             g = Graphics.FromImage(Bmp2)
             g.DrawString("ImgEdit - Demo" + vbCrLf + "www.cyrania.com", New Font("Arial", 14, FontStyle.Bold), sBrush, 10, 10)
             g.Dispose()
@@ -2495,18 +2479,17 @@ Public Class ImgEdit
             If bmp Is Nothing Then Exit Function
 
             Dim i As Integer = 0
-            Dim J As Integer = 0
-            Dim ii As Integer = 0
+            Dim DpiX As Integer = 0
+            Dim DpiY As Integer = 0
             Dim pageWidth As Single = 0
 
             Dim pageHeight As Double = 0
 
             Dim pg As Bitmap = Nothing
-            Dim itemp As Integer = 1
+            Dim Pages As Integer = Manager.GetPagesCount(bmp)
 
             Dim Temp_filename As String = ""
-            itemp = Manager.GetPagesCount(bmp)
-            For i = 0 To itemp - 1
+            For i = 0 To Pages - 1
 
                 Temp_filename = Manager.GetImageNumber(Output)
                 If Temp_filename = "" Then Exit Function
@@ -2518,13 +2501,13 @@ Public Class ImgEdit
                 Else
                     pg = CType(arrManagment(i).clone, Bitmap)
                 End If
-                J = CInt(pg.HorizontalResolution)
-                ii = CInt(pg.VerticalResolution)
+                DpiX = CInt(pg.HorizontalResolution)
+                DpiY = CInt(pg.VerticalResolution)
                 ' Page size in centimetres is pixels * 2.54 / dpi, rounded to one decimal through
                 ' the format string. 2480 pixels at 300 dpi gives 20.997, so 21 cm. 1700 pixels at
                 ' 200 dpi gives 21.59, so 21.6 cm.
-                pageWidth = Format((pg.Width * 2.54 / J), "##.#")
-                pageHeight = Format((pg.Height * 2.54 / ii), "##.#")
+                pageWidth = Format((pg.Width * 2.54 / DpiX), "##.#")
+                pageHeight = Format((pg.Height * 2.54 / DpiY), "##.#")
                 Dim p As PdfSharp.Pdf.PdfPage = doc.AddPage
 
                 p.Height = PdfSharp.Drawing.XUnit.FromCentimeter(pageHeight)
@@ -2540,7 +2523,7 @@ Public Class ImgEdit
                 arrManagment(i) = Nothing
                 ' Progress reports the last page index and then the current one, so 5 pages report
                 ' (4,0) through (4,4).
-                RaiseEvent SaveMultipageProgress(itemp - 1, i)
+                RaiseEvent SaveMultipageProgress(Pages - 1, i)
                 doc.Save(Output & Temp_filename & ".pdf")
                 doc.Dispose()
                 doc = Nothing
@@ -2550,15 +2533,13 @@ Public Class ImgEdit
             If bmp Is Nothing Then Exit Function
 
             Dim i As Integer = 0
-            Dim J As Integer = 0
-            Dim ii As Integer = 0
+            Dim DpiX As Integer = 0
+            Dim DpiY As Integer = 0
             Dim pageWidth As Single = 0
             Dim pageHeight As Double = 0
             Dim pg As Bitmap = Nothing
-            Dim ipages As Integer = 1
-
-            ipages = Manager.GetPagesCount(bmp)
-            For i = 0 To ipages - 1
+            Dim Pages As Integer = Manager.GetPagesCount(bmp)
+            For i = 0 To Pages - 1
 
                 ' Only OriginalBitmap's pages have their edits in arrManagment; the displayed page
                 ' (or the demo copy) is exported as it is and leaves the page edits alone.
@@ -2574,12 +2555,12 @@ Public Class ImgEdit
                 If i = 0 Then
                     Dim doc As New PdfSharp.Pdf.PdfDocument
 
-                    J = CInt(pg.HorizontalResolution)
-                    ii = CInt(pg.VerticalResolution)
+                    DpiX = CInt(pg.HorizontalResolution)
+                    DpiY = CInt(pg.VerticalResolution)
 
-                    pageWidth = Format((pg.Width * 2.54 / J), "##.#")
+                    pageWidth = Format((pg.Width * 2.54 / DpiX), "##.#")
 
-                    pageHeight = Format((pg.Height * 2.54 / ii), "##.#")
+                    pageHeight = Format((pg.Height * 2.54 / DpiY), "##.#")
 
                     Dim p As PdfSharp.Pdf.PdfPage = doc.AddPage
 
@@ -2599,10 +2580,10 @@ Public Class ImgEdit
                 Else
                     Dim DocOriginal As PdfSharp.Pdf.PdfDocument = PdfSharp.Pdf.IO.PdfReader.Open(Output, PdfSharp.Pdf.IO.PdfDocumentOpenMode.Modify)
 
-                    J = CInt(pg.HorizontalResolution)
-                    ii = CInt(pg.VerticalResolution)
-                    pageWidth = Format((pg.Width * 2.54 / J), "##.#")
-                    pageHeight = Format((pg.Height * 2.54 / ii), "##.#")
+                    DpiX = CInt(pg.HorizontalResolution)
+                    DpiY = CInt(pg.VerticalResolution)
+                    pageWidth = Format((pg.Width * 2.54 / DpiX), "##.#")
+                    pageHeight = Format((pg.Height * 2.54 / DpiY), "##.#")
 
                     Dim p As PdfSharp.Pdf.PdfPage = DocOriginal.AddPage
 
@@ -2620,7 +2601,7 @@ Public Class ImgEdit
                     DocOriginal = Nothing
                 End If
                 If bmp Is OriginalBitmap Then arrManagment(i) = Nothing
-                RaiseEvent SaveMultipageProgress(ipages - 1, i)
+                RaiseEvent SaveMultipageProgress(Pages - 1, i)
             Next
             GC.WaitForPendingFinalizers()
             GC.Collect()
@@ -2841,8 +2822,7 @@ Public Class ImgEdit
         Dim fnt As Font = Nothing
         Dim clr As Color = Color.Black
         Dim Note_Ctrl As New frmAddNote
-        Dim Result As DialogResult = Windows.Forms.DialogResult.No
-        Result = Note_Ctrl.ShowDialog
+        Dim Result As DialogResult = Note_Ctrl.ShowDialog
 
         If Not Result = Windows.Forms.DialogResult.OK Then
 
@@ -2854,12 +2834,6 @@ Public Class ImgEdit
         s = Note_Ctrl.Note
 
         p = New TextGraphic(Selection_Rectangle.X, Selection_Rectangle.Y, s, fnt, clr)
-        With p
-
-            .Rotation = 0.0F
-
-        End With
-
         With p
 
             .Rotation = 0.0F
@@ -3333,7 +3307,7 @@ Public Class ImgEdit
             Dim Bmp2 As Bitmap
             Dim sBrush As SolidBrush
             sBrush = New SolidBrush(Color.Black)
-            Bmp2 = Transform_1bpp_24bpp(DisplayedBitmap)
+            Bmp2 = Transform_24bpp(DisplayedBitmap)
             g = Graphics.FromImage(Bmp2)
             g.DrawString("ImgEdit - Demo" + vbCrLf + "www.cyrania.com", New Font("Arial", 14, FontStyle.Bold), sBrush, 10, 10)
             g.Dispose()
@@ -3427,7 +3401,7 @@ Public Class ImgEdit
     ''' so the bitmap passed in should be small; DeskewImage hands it a 20% copy.
     ''' </summary>
     Friend Class Deskew
-        Public Class HougLine
+        Public Class HoughLine
             Public Count As Integer
             Public Index As Integer
             Public Alpha As Double
@@ -3456,7 +3430,7 @@ Public Class ImgEdit
         ''' </summary>
         Public Function GetSkewAngle() As Double
             Dim I As Integer
-            Dim Hl() As HougLine
+            Dim Hl() As HoughLine
             Dim A As Double
             Calc()
             Hl = GetTop(20)
@@ -3474,14 +3448,14 @@ Public Class ImgEdit
         ''' strictly greater, so among equal counts the lowest index stays ahead. Dim Hl(Count)
         ''' allocates Count + 1 slots, but only the first Count are filled and read.
         ''' </summary>
-        Private Function GetTop(ByVal Count As Integer) As HougLine()
+        Private Function GetTop(ByVal Count As Integer) As HoughLine()
             Dim I As Integer
             Dim J As Integer
-            Dim Hl(Count) As HougLine
-            Dim T As HougLine
+            Dim Hl(Count) As HoughLine
+            Dim T As HoughLine
             I = 0
             Do
-                Hl(I) = New HougLine
+                Hl(I) = New HoughLine
                 I += 1
             Loop While I <= Count - 1
             I = 0

@@ -38,7 +38,7 @@ Friend Class Print
 			
 			If PreviewImage = False Then
 				' this line prints the image 
-				Dim result As Short = PrintDialog.ShowDialog
+				Dim result As DialogResult = PrintDialog.ShowDialog
 				If result = System.Windows.Forms.DialogResult.OK Then
 					PageCount = 0
 					Document.Print()
